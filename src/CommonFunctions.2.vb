@@ -1,0 +1,144 @@
+Imports Microsoft.Win32
+Imports System.IO
+Imports System.Text.RegularExpressions
+
+Partial Module CommonFunctions
+
+#Region "функция записи данных в Log-файл"
+    ''' <summary>
+    ''' Appends one timestamped line to NameLOG in the LogPath folder. If the LogPath setting is
+    ''' empty, a message is shown and nothing is written.
+    ''' </summary>
+    Sub SaveDebugInfo(text As String)
+        If My.Settings("LogPath").ToString = "" Then
+            MsgBox("Не указан путь к Log-файлу", MsgBoxStyle.Information)
+            Exit Sub
+        ElseIf Not Directory.Exists(My.Settings("LogPath").ToString) Then
+            ' если нет папки создаем
+            Try
+                Directory.CreateDirectory(My.Settings("LogPath").ToString)
+            Catch ex As Exception
+                MsgBox(ex.Message)
+            End Try
+        End If
+
+        If File.Exists(My.Settings("LogPath").ToString & "\" & NameLOG) Then
+            ' Log-файл существует
+            ' проверяем размер
+            Dim info = New FileInfo(My.Settings("LogPath").ToString & "\" & NameLOG)
+            ' mSize is taken as kilobytes, so mSize = 512 gives a limit of 524288 bytes. Once the
+            ' limit is reached, the log is copied to NameLOG.bak, and the line below still appends
+            ' to the same file.
+            If info.Length >= mSize * 1024 Then
+                ' bak
+                Dim div As Integer = 1
+                Dim newNameBak As String = "_" & div
+                For Each foundFile As String In Directory.EnumerateFiles(My.Settings("LogPath").ToString, "*.bak")
+                    Dim nm As String = Path.GetFileName(foundFile)
+                    Dim num As Integer
+                    If Integer.TryParse(nm.Replace(".bak", ""), num) Then
+                        div = num + 1
+                        newNameBak = "_" & div
+                    End If
+                Next
+                Try
+                    ' File.Copy without overwrite throws if NameLOG.bak already exists. The
+                    ' message is shown and the line is still written below.
+                    System.IO.File.Copy(My.Settings("LogPath").ToString & "\" & NameLOG, My.Settings("LogPath").ToString & "\" & NameLOG & ".bak")
+                Catch ex As Exception
+                    MsgBox(ex.Message, MsgBoxStyle.Information)
+                End Try
+
+            End If
+        End If
+
+        ' запись
+        Dim sw As StreamWriter = New StreamWriter(My.Settings("LogPath").ToString & "\" & NameLOG, True)
+        sw.Write(Date.Now & " : " & text & ControlChars.NewLine)
+        sw.Close()
+
+    End Sub
+#End Region
+
+#Region "функция удаления временных файлов из папки"
+    ''' <summary>
+    ''' Deletes only files whose name ends in ".kdf". A file that cannot be deleted is skipped so
+    ''' the others are still tried.
+    ''' </summary>
+    Function KillAllTempFile(path_ As String) As Boolean
+        Dim tempfolder As IO.DirectoryInfo = New DirectoryInfo(path_)
+        Dim finfo As FileInfo
+        For Each finfo In tempfolder.GetFiles
+            Try
+                If Right(finfo.Name, 4) = ".kdf" Then
+                    File.Delete(path_ & "\" & finfo.Name)
+                End If
+            Catch ex As Exception
+
+            End Try
+        Next
+    End Function
+#End Region
+
+#Region "Проверка наличия email"
+    Public Function IsValidEmail(ByVal strIn As String) As Boolean
+        ' Возвращает True или False (true - e-mail коректен)
+        Return Regex.IsMatch(strIn, "^[\w-]+(?:\.[\w-]+)*@(?:[\w-]+\.)+[a-zA-Z]{2,7}$")
+    End Function
+#End Region
+
+#Region "Определение версии программы и проверка наличия обновлений"
+    Function GetVerApp(flCheck As Boolean) As String
+        Dim data As String = ""
+        Try
+            data = System.Reflection.Assembly.GetExecutingAssembly().GetName.Version.ToString()
+        Catch ex As Exception
+            MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation)
+            data = ""
+        End Try
+
+        ' When flCheck is set, the version read above is not returned; the caller gets
+        ' ForChechUpdate after the update check.
+        If flCheck Then
+            ' проверяем обновления
+            L_CheckUpdate(400)
+            Return ForChechUpdate
+        Else
+            GetVerApp = data
+        End If
+
+    End Function
+#End Region
+
+#Region "проверка на курсивы"
+    ''' <summary>
+    ''' Any "/" anywhere in the text counts as an italic marker.
+    ''' </summary>
+    Public Function CheckKursiv(ByVal str As String) As Boolean
+        ' проверка наличия символов курсива
+        If InStr(str, "/") > 0 Then Return True
+
+        Return False
+    End Function
+#End Region
+
+#Region "проверка прошла ли начальная регистрация"
+    ''' <summary>
+    ''' Replaces the shared connection on every call. Returns False only when initial registration
+    ''' is started here.
+    ''' </summary>
+    Public Function CheckInitReg() As Boolean
+        'проверка прошла ли начальная регистрация
+        Settings.connect = New OleDb.OleDbConnection(StringConnect)
+
+        If VBMSGBOX(2) = 3 Then
+            ' выполнить начальную регистрацию
+            IniStep2()
+            Return False
+        Else
+            Return True
+        End If
+    End Function
+#End Region
+
+End Module
