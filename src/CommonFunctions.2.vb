@@ -141,4 +141,54 @@ Partial Module CommonFunctions
     End Function
 #End Region
 
+#Region "начальная регистрация, Log-файл и обновления"
+    ''' <summary>
+    ''' Имя Log-файла в папке LogPath
+    ''' </summary>
+    Public NameLOG As String = "Реестр.log"
+
+    ''' <summary>
+    ''' Размер Log-файла в килобайтах, при котором он копируется в NameLOG.bak
+    ''' </summary>
+    Public mSize As Integer = 1024
+
+    ''' <summary>
+    ''' Версия, которую GetVerApp(True) возвращает после проверки обновлений
+    ''' </summary>
+    Public ForChechUpdate As String = String.Empty
+
+    ''' <summary>
+    ''' Строка подключения, на которой остановился m_Connections
+    ''' </summary>
+    Public ReadOnly Property StringConnect As String
+        Get
+            Return connectionString_
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Состояние шага начальной регистрации: 3, пока шаг не пройден. Шаг 2 - выбор субъекта РФ:
+    ''' он не пройден, пока m_ВзятьВходныеДанные не нашёл субъекта в Вход.
+    ''' </summary>
+    Public Function VBMSGBOX(stepReg As Integer) As Integer
+        If stepReg = 2 AndAlso __codeSubj__ = "" Then Return 3
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' Начальная регистрация: выбор субъекта в WindowRegister ("new")
+    ''' </summary>
+    Public Sub IniStep2()
+        Dim reg As New WindowRegister(CType(Application.Current.MainWindow, WindowMain), "new")
+        reg.ShowDialog()
+    End Sub
+
+    ''' <summary>
+    ''' Источник обновлений нигде не указан, поэтому новейшая известная версия - текущая.
+    ''' </summary>
+    Public Sub L_CheckUpdate(timeout As Integer)
+        ForChechUpdate = GetVerApp(False)
+    End Sub
+#End Region
+
 End Module

@@ -14,7 +14,7 @@ Module FunctionsForImportExport
     ''' Stamps the creation date on Вход and ДатаВклФайл on the selected records, then zips the
     ''' whole database file as data.dat into a folder named for today's date.
     ''' </summary>
-    Public Function СоздатьПересФайл(Cond1 As String, Cond2 As String, dateNewFile As DateTime, nameFileZip As String) As Boolean
+    Public Function СоздатьПересФайл(Cond1 As String, Cond2 As String, dateNewFile As DateTime, ByRef nameFileZip As String) As Boolean
         Try
             Mouse.OverrideCursor = Cursors.Wait
             If Directory.Exists(pathДанныеДляПересылки) = False Then Directory.CreateDirectory(pathДанныеДляПересылки)
@@ -75,7 +75,7 @@ Module FunctionsForImportExport
             Using archive As System.IO.Compression.ZipArchive = System.IO.Compression.ZipFile.Open(pathToArchive1 & "\" & fileName & ".zip", IO.Compression.ZipArchiveMode.Update)
                 archive.CreateEntryFromFile(appPath & "\" & nameBD, "data.dat", IO.Compression.CompressionLevel.Fastest)
             End Using
-            nameFileZip = pathDataFile & ".zip"
+            nameFileZip = pathToArchive1 & "\" & fileName & ".zip"
             Return True
         Catch ex As Exception
             Return False
@@ -195,7 +195,8 @@ Module FunctionsForImportExport
                              {"ВидыИспользования", "Upd.КодВида = {0}.КодВида AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"},
                              {"Прекращения", "Upd.КодОснования{0} = {0}.КодОснования{0} AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"},
                              {"Суды", "Upd.НомерСудРешения = {0}.НомерСудРешения AND Upd.ДатаСудРешения = {0}.ДатаСудРешения AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"},
-                             {"Документы", "Upd.Название = {0}.Название AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"}
+                             {"Документы", "Upd.Название = {0}.Название AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"},
+                             {"Расторжения", "Upd.НомерПриказа = {0}.НомерПриказа AND Upd.ДатаПриказа = {0}.ДатаПриказа AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"}
                         }
                         For Each nameTable As String In listTablesMain
                             ' Each main table of the import file is copied to a _copy table first,

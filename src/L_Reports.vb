@@ -293,4 +293,54 @@ Module L_Reports
     End Sub
 #End Region
 
+#Region "вывод в Excel"
+    ''' <summary>
+    ''' Writes the records of sSQL, read through connect, into the sheet from the cell (row_,
+    ''' column_): a record a row, a field a column. Null fields leave their cell as it is.
+    ''' </summary>
+    Sub CFRXLOut(ByVal sheet As Object, ByVal sSQL As String, ByVal row_ As Integer, ByVal column_ As Integer)
+        Using reader As OleDb.OleDbDataReader = New OleDb.OleDbCommand(sSQL, connect).ExecuteReader
+            Dim i As Integer = 0
+            While reader.Read
+                For j As Integer = 0 To reader.FieldCount - 1
+                    If Not IsDBNull(reader(j)) Then sheet.Cells(row_ + i, column_ + j).Value = reader(j)
+                Next
+                i += 1
+            End While
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Sets the widths of the report's first countColumns columns and the format of its cells:
+    ''' wrapped text, aligned to the top, with thin borders.
+    ''' </summary>
+    Sub L_РедактированиеФайла(ByVal sheet As Object, ByVal countColumns As Integer, ByVal widths As List(Of Integer))
+        For j As Integer = 1 To countColumns
+            sheet.Columns(j).ColumnWidth = widths(j - 1)
+        Next
+        With sheet.UsedRange
+            .WrapText = True
+            .VerticalAlignment = -4160 ' xlTop
+            .Borders.LineStyle = 1 ' xlContinuous
+        End With
+    End Sub
+
+    ''' <summary>
+    ''' Ends the Excel processes a report may leave behind: those without a window, and with
+    ''' withVisible the visible ones too.
+    ''' </summary>
+    Sub KillEXCEL_V(ByVal withVisible As Boolean)
+        For Each proc As Process In Process.GetProcessesByName("EXCEL")
+            If withVisible OrElse proc.MainWindowHandle = IntPtr.Zero Then proc.Kill()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Ends the window-less Excel process left after the report's Excel has quit.
+    ''' </summary>
+    Sub KillKillEXCEL()
+        KillEXCEL_V(False)
+    End Sub
+#End Region
+
 End Module

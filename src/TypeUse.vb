@@ -111,9 +111,8 @@ Public Class TypeUse
                 ' NameType. NameType must not be Nothing here.
                 temp = Me.NameType.CompareTo(todoitem.NameType)
             Else
+                temp = Me.CodeType.CompareTo(todoitem.CodeType)
             End If
-        Else
-            temp = Me.CodeType.CompareTo(todoitem.CodeType)
         End If
         Return temp
     End Function

@@ -197,7 +197,7 @@ Public Class cnt3Bargain
             If TypeWork = "edit" Then
                 ' An edit identical to the selected contract is refused before any uniqueness
                 ' query.
-                If mdl.TmpContract.CheckEqual(mdl.TmpOwner.SelectedContract, "all") Then
+                If mdl.TmpContract.CheckEqual(mdl.TmpOwner.SelectedBargain, "all") Then
                     MsgBox("Не было никаких изменений!", vbInformation, "Невозможно сохранить")
                     Return False
                 End If

@@ -411,7 +411,7 @@ Public Class cnt3Contract
 
     Private Sub Row_DoubleClick(sender As Object, e As MouseButtonEventArgs)
 
-        If IsNothing(mdl.TmpContract.SelectedCourt) Then
+        If IsNothing(IIf(sender.Name.contains("Court"), mdl.TmpContract.SelectedCourt, mdl.TmpContract.SelectedViolation)) Then
             Exit Sub
         End If
         ViewPage(IIf(sender.Name.contains("Court"), "court", "violation"), "edit")

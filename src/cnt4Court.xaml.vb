@@ -37,7 +37,7 @@ Public Class cnt4Court
     End Sub
 
     Public Function checkInfo() As Boolean
-        If IsNothing(txtDCourt) Or String.IsNullOrEmpty(txtNCourt.Text) Then 'проверка на заполнение
+        If IsNothing(txtDCourt.SelectedDate) Or String.IsNullOrEmpty(txtNCourt.Text) Then 'проверка на заполнение
             MsgBox("Не веденны данные обязательные для заполнения!", MsgBoxStyle.Information, "Невозможно сохранить")
             Return False
         ElseIf mdl.CheckUniqueness(mdl.TmpCourt, TypeWork) Then 'проверка на однакового суда

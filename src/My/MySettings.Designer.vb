@@ -43,5 +43,33 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("Log")> _
+        Public Property LogPath() As String
+            Get
+                Return CType(Me("LogPath"), String)
+            End Get
+            Set
+                Me("LogPath") = value
+            End Set
+        End Property
     End Class
+End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global._РеестрНедобросовестных.My.MySettings
+            Get
+                Return Global._РеестрНедобросовестных.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
