@@ -88,6 +88,18 @@ Public Class Tenant
     End Operator
 
     ''' <summary>
+    ''' Equal by value, as =, so that a list of tenants given New Tenant(tn) selects tn.
+    ''' </summary>
+    Public Overrides Function Equals(obj As Object) As Boolean
+        Dim tn As Tenant = TryCast(obj, Tenant)
+        Return tn IsNot Nothing AndAlso Me = tn
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return Id
+    End Function
+
+    ''' <summary>
     ''' Copies into this instance, so bound screens see events only for fields that differ.
     ''' </summary>
     Sub MakeEqual(obj As Tenant)
