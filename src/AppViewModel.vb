@@ -195,7 +195,7 @@ Partial Public Class AppViewModel
 
     Private Sub ApplyFilter()
         If IsNothing(Owners) Then Exit Sub
-        System.Windows.Data.CollectionViewSource.GetDefaultView(Owners).Filter = Function(own) CType(own, Owner).INN.Contains(FilterString)
+        CollectionViewSource.GetDefaultView(Owners).Filter = Function(own) CType(own, Owner).INN.Contains(FilterString)
     End Sub
 #End Region
 

@@ -36,8 +36,8 @@ Public Class cnt2Owner
     End Sub
 
     ''' <summary>
-    ''' Checks the INN and its uniqueness, stores the owner and brings the register up to date.
-    ''' The copy edited afterwards shares the contract list with the register's owner.
+    ''' Checks the INN and its uniqueness, stores the owner and brings the register up to date. A
+    ''' new owner joins the register and is edited further as a copy, which shares its contracts.
     ''' </summary>
     Private Sub onSave(sender As Object, e As RoutedEventArgs)
         Try
@@ -53,10 +53,10 @@ Public Class cnt2Owner
             If TypeWork = "new" Then
                 mdl.Owners.Add(mdl.TmpOwner)
                 mdl.SelectedOwner = mdl.TmpOwner
+                mdl.TmpOwner = New Owner(mdl.SelectedOwner)
             Else
                 mdl.SelectedOwner.MakeEqual(mdl.TmpOwner)
             End If
-            mdl.TmpOwner = New Owner(mdl.SelectedOwner)
             TypeWork = "edit"
             mdl.UpdateCountDogs()
         Catch ex As Exception
