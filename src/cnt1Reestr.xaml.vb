@@ -87,9 +87,11 @@ Public Class cnt1Reestr
     Private Sub OnKeyDown_INN(sender As Object, e As Input.KeyEventArgs)
         Try
             ' Enter and Escape are handled before the length check, so they still work at any
-            ' length.
+            ' length. Enter is marked handled, so it only searches and does not press the default
+            ' button (add an owner).
             If e.Key = Key.Enter Then
                 mdl.FilterString = txtSearxhINN.Text.ToString
+                e.Handled = True
                 Exit Sub
             End If
             If e.Key = Key.Escape Then
@@ -251,17 +253,17 @@ Public Class cnt1Reestr
                 For Each own In mdl.Owners
                     If IsNothing(own.Contracts) Then Continue For
                     For Each cnt In own.Contracts
-                        ' A DateToFile of Nothing or 1/1/1940 both mean "never exported"; in the
-                        ' "all" mode (index 0) only such contracts are marked.
-                        If IsNothing(cnt.DateToFile) OrElse cnt.DateToFile = #1/1/1940# Then cnt.isIntoFile = True Else cnt.isIntoFile = False
+                        ' The "all" mode (index 0) marks every contract.
+                        cnt.isIntoFile = True
                     Next
                 Next
             Case 1
                 For Each own In mdl.Owners
                     If IsNothing(own.Contracts) Then Continue For
                     For Each cnt In own.Contracts
-                        ' The "new" mode (index 1) also marks contracts exported earlier whose
-                        ' IsChanged flag is still set.
+                        ' The "new" mode (index 1) marks the contracts never exported (a DateToFile
+                        ' of Nothing or 1/1/1940) and those exported earlier whose IsChanged flag is
+                        ' still set.
                         If IsNothing(cnt.DateToFile) OrElse cnt.DateToFile = #1/1/1940# Then cnt.isIntoFile = True Else cnt.isIntoFile = cnt.IsChanged
                     Next
                 Next
