@@ -244,9 +244,11 @@ Partial Public Class AppViewModel
         Dim flag As Boolean = False
 
         ' AndAlso binds tighter than Or, so "new" always runs the check and "edit" runs it only
-        ' when objA is not the court already selected.
+        ' when objA is not the court already selected. In "edit" objA is a copy of the selected
+        ' court, which is left out: the court being edited is not its own duplicate.
         If mode = "new" Or mode = "edit" AndAlso Not objA Is TmpContract.SelectedCourt Then
             flag = TmpContract.Courts _
+                .Where(Function(x) mode = "new" OrElse x IsNot TmpContract.SelectedCourt) _
                 .Select(Function(x) CheckUnique(x, objA)) _
                 .ToList _
                 .Any(Function(x) x)

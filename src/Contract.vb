@@ -495,21 +495,6 @@ Public Class Contract
     End Function
 
     ''' <summary>
-    ''' A copy equals its original (same key), so a grid given New Contract(c) selects c.
-    ''' </summary>
-    Public Overrides Function Equals(obj As Object) As Boolean
-        Dim cnt As Contract = TryCast(obj, Contract)
-        Return cnt IsNot Nothing AndAlso CheckEqual(cnt, "key")
-    End Function
-
-    ''' <summary>
-    ''' Constant, because an edit changes the key while the contract is in a list.
-    ''' </summary>
-    Public Overrides Function GetHashCode() As Integer
-        Return 0
-    End Function
-
-    ''' <summary>
     ''' For the stored fields: notifies and sets IsDirty only when the value really changes.
     ''' </summary>
     Protected Function SetPriperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean

@@ -122,19 +122,4 @@ Public Class Court
         Return True
     End Function
 
-    ''' <summary>
-    ''' A copy equals its original (same date and number), so a grid given New Court(c) selects c.
-    ''' </summary>
-    Public Overrides Function Equals(obj As Object) As Boolean
-        Dim court As Court = TryCast(obj, Court)
-        Return court IsNot Nothing AndAlso CheckUnique(Me, court)
-    End Function
-
-    ''' <summary>
-    ''' Constant, because date and number change through MakeEqual while the court is in a list.
-    ''' </summary>
-    Public Overrides Function GetHashCode() As Integer
-        Return 0
-    End Function
-
 End Class

@@ -87,12 +87,14 @@ Public Class cnt2Owner
     End Sub
 
     ''' <summary>
-    ''' Opens a copy of the double-clicked contract or tender. Its lessor, kind of right and branch
-    ''' are taken from the lists that the screen's boxes show, so that the boxes select them.
+    ''' Opens a copy of the double-clicked contract or tender, which becomes the stored row the
+    ''' screen edits (a click in the lists alone does not change it). Its lessor, kind of right and
+    ''' branch are taken from the lists that the screen's boxes show, so that the boxes select them.
     ''' </summary>
     Private Sub onOpenContract(sender As Object, e As MouseButtonEventArgs)
         Dim selected As Contract = CType(sender, DataGrid).SelectedItem
         If IsNothing(selected) Then Exit Sub
+        If selected.Grade = "Т" Then mdl.TmpOwner.SelectedBargain = selected Else mdl.TmpOwner.SelectedContract = selected
         mdl.TmpContract = New Contract(selected)
         With mdl.TmpContract
             .CurrentTenant = If(mdl.Tenants.FirstOrDefault(Function(tn) tn.Id = .CurrentTenant?.Id), .CurrentTenant)

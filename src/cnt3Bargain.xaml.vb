@@ -62,7 +62,7 @@ Public Class cnt3Bargain
                             ' itself.
                             Dim NewContract As New Contract(mdl.TmpContract)
                             mdl.TmpOwner.Contracts.Add(NewContract)
-                            parentMe.dtGridBargains.SelectedItem = New Contract(NewContract)
+                            mdl.TmpOwner.SelectedBargain = NewContract
                             parentMe.dtGridBargains.ScrollIntoView(NewContract)
                         Else
                             ' Stamped before MakeEqual so the grid row also receives the new edit
@@ -70,7 +70,7 @@ Public Class cnt3Bargain
                             mdl.TmpContract.DateEdit = Date.Now
                             mdl.TmpOwner.SelectedBargain.MakeEqual(mdl.TmpContract)
 
-                            parentMe.dtGridBargains.ScrollIntoView(mdl.TmpContract)
+                            parentMe.dtGridBargains.ScrollIntoView(mdl.TmpOwner.SelectedBargain)
                         End If
                     Else
                         MsgBox("Сохранение не возможно! Ошибка в данных.", vbExclamation, "Error")

@@ -255,10 +255,13 @@ Public Class cnt3Contract
                             ' The owner's contract collection is created on first use when the
                             ' owner had none.
                             If IsNothing(mdl.TmpOwner.Contracts) Then mdl.TmpOwner.Contracts = New ObservableCollection(Of Contract)
-                            mdl.TmpOwner.Contracts.Add(mdl.TmpContract)
+                            ' The list gets a copy of TmpContract, which becomes the stored row
+                            ' the screen edits.
                             mdl.TmpContract.DateCreate = DateTime.Now
-                            parentMe.dtGridContracts.SelectedItem = New Contract(mdl.TmpContract)
-                            parentMe.dtGridContracts.ScrollIntoView(mdl.TmpContract)
+                            Dim NewContract As New Contract(mdl.TmpContract)
+                            mdl.TmpOwner.Contracts.Add(NewContract)
+                            mdl.TmpOwner.SelectedContract = NewContract
+                            parentMe.dtGridContracts.ScrollIntoView(NewContract)
                         Else
                             mdl.TmpContract.DateEdit = DateTime.Now
                             ' Copies the saved values back into the owner's selected contract so

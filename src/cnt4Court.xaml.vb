@@ -57,6 +57,8 @@ Public Class cnt4Court
     End Function
 
     Private Sub onBack(sender As Object, e As RoutedEventArgs)
+        ' «Назад» returns to the contract and stores nothing.
+        If sender.Name = "butBack" Then parentMe.ViewPage("all", "back")
         If sender.Name = "butSave" Then
             If checkInfo() Then
                 ' The court list is touched only after updateDate succeeds, so a failed update
@@ -65,7 +67,7 @@ Public Class cnt4Court
                     If TypeWork = "new" Then
                         If IsNothing(mdl.TmpContract.Courts) Then mdl.TmpContract.Courts = New ObservableCollection(Of Court)
                         mdl.TmpContract.Courts.Add(mdl.TmpCourt)
-                        parentMe.dtGridCourts.SelectedItem = New Court(mdl.TmpCourt)
+                        parentMe.dtGridCourts.SelectedItem = mdl.TmpCourt
                         parentMe.dtGridCourts.ScrollIntoView(mdl.TmpCourt)
                         mdl.TmpContract.DateCreate = DateTime.Now
                         ' Switching to edit stops a later save on this panel from adding the same

@@ -67,4 +67,16 @@ Public Class ContractTests
         Assert.True(mdl.CheckUniqueness(tender, "edit", "bargain"))
     End Sub
 
+    <Fact>
+    Public Sub Reopening_TakesAFreshCopy_NotTheAbandonedEditsOfTheSameContractOrCourt()
+        Dim stored = NewContract("1")
+        Dim court As New Court(New Date(2021, 6, 1), "1", "Суд", "")
+        Dim mdl As New AppViewModel With {.TmpContract = New Contract(stored) With {.Note = "брошено"},
+                                          .TmpCourt = New Court(court) With {.NoteC = "брошено"}}
+        mdl.TmpContract = New Contract(stored)
+        mdl.TmpCourt = New Court(court)
+        Assert.Null(mdl.TmpContract.Note)
+        Assert.Equal("", mdl.TmpCourt.NoteC)
+    End Sub
+
 End Class

@@ -16,13 +16,18 @@ Public Class CourtAndViolationTests
 
     <Fact>
     Public Sub CheckUniqueness_Court_IsADuplicateWhenDateAndNumberAreTaken()
-        Dim mdl = ModelWith({New Court(Day1, "А01-1/2021", "Арбитражный суд", "")}, {})
+        Dim mdl = ModelWith({New Court(Day1, "А01-1/2021", "Арбитражный суд", ""), New Court(Day1, "А01-5/2021", "Арбитражный суд", "")}, {})
         Assert.True(mdl.CheckUniqueness(New Court(Day1, "А01-1/2021", "Другой суд", "другое"), "new"))
         Assert.False(mdl.CheckUniqueness(New Court(Day1, "А01-2/2021", "Арбитражный суд", ""), "new"))
         Assert.False(mdl.CheckUniqueness(New Court(Day1.AddDays(1), "А01-1/2021", "Арбитражный суд", ""), "new"))
 
+        ' The panel edits a copy of the selected court: keeping its own date and number is no
+        ' duplicate, taking another court's is.
         mdl.TmpContract.SelectedCourt = mdl.TmpContract.Courts(0)
-        Assert.False(mdl.CheckUniqueness(mdl.TmpContract.SelectedCourt, "edit"))
+        Dim edited As New Court(mdl.TmpContract.SelectedCourt) With {.NameC = "Другой суд"}
+        Assert.False(mdl.CheckUniqueness(edited, "edit"))
+        edited.NumberC = "А01-5/2021"
+        Assert.True(mdl.CheckUniqueness(edited, "edit"))
     End Sub
 
     <Fact>
