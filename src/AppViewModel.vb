@@ -600,21 +600,16 @@ Partial Public Class AppViewModel
                 TmpOwner.IsNewDirty = True
             Case "edit"
                 Exec(cmd, $"UPDATE РеестрЛесопользователей SET {Assign(ownerColumns)} WHERE ИНН=?", {TmpOwner.INN, TmpOwner.Name, TmpOwner.Address, TmpOwner.Lastname, SelectedOwner.INN})
-                ' A new INN moves the owner's contracts and their rows with it.
+                ' A new INN moves the owner's contracts and their rows with it (the schema cascades).
                 If TmpOwner.INN <> SelectedOwner.INN Then
-                    For Each nameTable In ContractTables()
-                        Exec(cmd, $"UPDATE {nameTable} SET ИНН=? WHERE ИНН=?", {TmpOwner.INN, SelectedOwner.INN})
-                    Next
                     For Each cnt In TmpOwner.Contracts
                         cnt.INN = TmpOwner.INN
                     Next
                 End If
                 TmpOwner.IsNewDirty = True
             Case "delete"
-                ' A deleted owner takes its contracts and their rows with it.
-                For Each nameTable In ContractTables().Append("РеестрЛесопользователей")
-                    Exec(cmd, $"DELETE FROM {nameTable} WHERE ИНН=?", {SelectedOwner.INN})
-                Next
+                ' A deleted owner takes its contracts and their rows with it (the schema cascades).
+                Exec(cmd, "DELETE FROM РеестрЛесопользователей WHERE ИНН=?", {SelectedOwner.INN})
         End Select
     End Sub
 

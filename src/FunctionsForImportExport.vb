@@ -189,6 +189,8 @@ Module FunctionsForImportExport
                     WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ДЕЙСТВИЕ:", "".PadLeft(7, " "), "Импорт информации"), True)
                     WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ФАЙЛ:", "".PadLeft(11, " "), pathImpFile), True)
                     Try
+                        ' A termination order may lack its number or date: with & '' two empty
+                        ' values match, so a merge does not insert the same order again.
                         Dim cond As New Dictionary(Of String, String) From {
                              {"РеестрЛесопользователей", "Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"},
                              {"Договоры", "Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН  WHERE {0}.ИНН Is Null"},
@@ -196,7 +198,7 @@ Module FunctionsForImportExport
                              {"Прекращения", "Upd.КодОснования{0} = {0}.КодОснования{0} AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"},
                              {"Суды", "Upd.НомерСудРешения = {0}.НомерСудРешения AND Upd.ДатаСудРешения = {0}.ДатаСудРешения AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"},
                              {"Документы", "Upd.Название = {0}.Название AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"},
-                             {"Расторжения", "Upd.НомерПриказа = {0}.НомерПриказа AND Upd.ДатаПриказа = {0}.ДатаПриказа AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"}
+                             {"Расторжения", "Upd.НомерПриказа & '' = {0}.НомерПриказа & '' AND Upd.ДатаПриказа & '' = {0}.ДатаПриказа & '' AND Upd.ТоргиСостоялись = {0}.ТоргиСостоялись AND Upd.ДоговорИлиТорг = {0}.ДоговорИлиТорг AND Upd.НомерДоговора = {0}.НомерДоговора AND Upd.ДатаДоговора = {0}.ДатаДоговора AND Upd.КодВидПраваПользования = {0}.КодВидПраваПользования AND Upd.КодСубъектаРФ = {0}.КодСубъектаРФ AND Upd.КодАрендодателя = {0}.КодАрендодателя AND Upd.ИНН = {0}.ИНН WHERE {0}.ИНН Is Null"}
                         }
                         For Each nameTable As String In listTablesMain
                             ' Each main table of the import file is copied to a _copy table first,
@@ -278,9 +280,8 @@ Module FunctionsForImportExport
                             Else
                                 ' если обновление удалением
                                 If {"РеестрЛесопользователей", "Арендодатели"}.Contains(nameTable) Then
-                                    ' Replace mode empties only these two tables. Every other
-                                    ' table receives the imported rows on top of its current
-                                    ' contents.
+                                    ' Replace mode empties these two tables, and the schema's
+                                    ' cascade empties the contracts and their rows with them.
                                     comm.CommandText = String.Format("DELETE * FROM {0}", nameTable)
                                     comm.ExecuteNonQuery()
                                 End If

@@ -296,14 +296,16 @@ Module L_Reports
 #Region "вывод в Excel"
     ''' <summary>
     ''' Writes the records of sSQL, read through connect, into the sheet from the cell (row_,
-    ''' column_): a record a row, a field a column. Null fields leave their cell as it is.
+    ''' column_): a record a row, a field a column. Null fields leave their cell as it is. Strings
+    ''' go in as text (the apostrophe prefix), so that Excel turns no INN into a number and no
+    ''' court number such as 12/3 into a date.
     ''' </summary>
     Sub CFRXLOut(ByVal sheet As Object, ByVal sSQL As String, ByVal row_ As Integer, ByVal column_ As Integer)
         Using reader As OleDb.OleDbDataReader = New OleDb.OleDbCommand(sSQL, connect).ExecuteReader
             Dim i As Integer = 0
             While reader.Read
                 For j As Integer = 0 To reader.FieldCount - 1
-                    If Not IsDBNull(reader(j)) Then sheet.Cells(row_ + i, column_ + j).Value = reader(j)
+                    If Not IsDBNull(reader(j)) Then sheet.Cells(row_ + i, column_ + j).Value = If(TypeOf reader(j) Is String, "'" & reader(j), reader(j))
                 Next
                 i += 1
             End While
@@ -311,14 +313,16 @@ Module L_Reports
     End Sub
 
     ''' <summary>
-    ''' Sets the widths of the report's first countColumns columns and the format of its cells:
-    ''' wrapped text, aligned to the top, with thin borders.
+    ''' Sets the widths of the report's first countColumns columns and the format of its table, from
+    ''' the header row 7 down to the last used row over those columns: wrapped text, aligned to the
+    ''' top, with thin borders. The title above keeps its line.
     ''' </summary>
     Sub L_РедактированиеФайла(ByVal sheet As Object, ByVal countColumns As Integer, ByVal widths As List(Of Integer))
         For j As Integer = 1 To countColumns
             sheet.Columns(j).ColumnWidth = widths(j - 1)
         Next
-        With sheet.UsedRange
+        Dim lastRow As Integer = sheet.UsedRange.Row + sheet.UsedRange.Rows.Count - 1
+        With sheet.Range(sheet.Cells(7, 1), sheet.Cells(lastRow, countColumns))
             .WrapText = True
             .VerticalAlignment = -4160 ' xlTop
             .Borders.LineStyle = 1 ' xlContinuous

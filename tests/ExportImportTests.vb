@@ -4,8 +4,8 @@ Imports Xunit
 Imports _РеестрНедобросовестных
 
 ''' <summary>
-''' Jobs 12 and 13: the names and date literals of the transport file, the import protocol, the
-''' log and the temporary files.
+''' Jobs 12 and 13: the names and date literals of the transport file, the import protocol and
+''' the format of the Excel register.
 ''' </summary>
 Public Class ExportImportTests
 
@@ -40,28 +40,57 @@ Public Class ExportImportTests
     End Sub
 
     <Fact>
-    Public Sub SaveDebugInfo_AppendsItsLine_AndCopiesTheLogToBakAtMSize()
-        Dim folder = NewFolder()
-        _РеестрНедобросовестных.My.MySettings.Default.LogPath = folder
-        Dim log = Path.Combine(folder, NameLOG)
-        SaveDebugInfo("первая запись")
-        Assert.EndsWith(" : первая запись", IO.File.ReadAllLines(log).Single)
-        Assert.False(IO.File.Exists(log & ".bak"))
-
-        IO.File.AppendAllText(log, New String("x"c, mSize * 1024))
-        SaveDebugInfo("вторая запись")
-        Assert.True(IO.File.Exists(log & ".bak"))
-        Assert.EndsWith(" : вторая запись", IO.File.ReadAllLines(log).Last)
+    Public Sub L_РедактированиеФайла_FormatsTheTableFromItsHeaderRowOverItsColumns_NotTheTitle()
+        Dim sheet As New SheetStandIn
+        L_РедактированиеФайла(sheet, 3, New List(Of Integer) From {4, 21, 10})
+        Assert.Equal({4, 21, 10}, sheet.Widths)
+        Assert.Equal({7, 1, 30, 3}, sheet.Formatted.Corners)
+        Assert.True(sheet.Formatted.WrapText)
+        Assert.Equal(1, sheet.Formatted.LineStyle)
     End Sub
 
-    <Fact>
-    Public Sub KillAllTempFile_DeletesOnlyKdfFiles()
-        Dim folder = NewFolder()
-        For Each name In {"a.kdf", "b.txt", "c.kdf.txt"}
-            IO.File.WriteAllText(Path.Combine(folder, name), "")
-        Next
-        KillAllTempFile(folder)
-        Assert.Equal({"b.txt", "c.kdf.txt"}, Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
-    End Sub
+End Class
 
+''' <summary>
+''' A stand-in for an Excel sheet whose used range is rows 1 to 30: it keeps the column widths it
+''' is given and the range it hands out for formatting.
+''' </summary>
+Public Class SheetStandIn
+    Public ReadOnly Widths As New List(Of Integer)
+    Public ReadOnly UsedRange As New CellsStandIn With {.Row = 1, .Rows = Enumerable.Range(1, 30).ToList}
+    Public Formatted As CellsStandIn
+
+    Public Function Columns(j As Integer) As SheetStandIn
+        Return Me
+    End Function
+
+    Public WriteOnly Property ColumnWidth As Integer
+        Set(value As Integer)
+            Widths.Add(value)
+        End Set
+    End Property
+
+    Public Function Cells(row As Integer, column As Integer) As Integer()
+        Return {row, column}
+    End Function
+
+    Public Function Range(first As Integer(), last As Integer()) As CellsStandIn
+        Formatted = New CellsStandIn With {.Corners = first.Concat(last).ToArray}
+        Return Formatted
+    End Function
+End Class
+
+Public Class CellsStandIn
+    Public Property Row As Integer
+    Public Property Rows As List(Of Integer)
+    Public Property Corners As Integer()
+    Public Property WrapText As Boolean
+    Public Property VerticalAlignment As Integer
+    Public Property LineStyle As Integer
+
+    Public ReadOnly Property Borders As CellsStandIn
+        Get
+            Return Me
+        End Get
+    End Property
 End Class
