@@ -142,8 +142,8 @@ Public Class cnt1Reestr
             HeaderDataTable.ColumnDefinitions(3).Width = New GridLength(0)
             HeaderDataTable.ColumnDefinitions(2).Width = New GridLength(0)
             HeaderDataTable.ColumnDefinitions(1).Width = New GridLength(100, GridUnitType.Star)
-            ' Setting index 0 raises onChangeExport, which re-marks contracts from their export
-            ' dates and overwrites any manual ticks.
+            ' Setting index 0 raises onChangeExport, which marks every contract and overwrites any
+            ' manual ticks.
             cmbExport.SelectedIndex = 0
             mdl.IsExport = True
         Else
