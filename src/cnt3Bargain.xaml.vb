@@ -37,6 +37,8 @@ Public Class cnt3Bargain
             ' Item 0 is "По решению суда" (CourtWas True). Setting the index raises
             ' onTypeDateChanged, which writes the same value back.
             If mdl.TmpContract.CourtWas Then cmbTypeDate.SelectedIndex = 0 Else cmbTypeDate.SelectedIndex = 1
+            ' The stored uses are shown as a tick would show them.
+            txtUsed.Text = String.Join("; ", (From Md In mdl.TmpContract.Uses Where Md.IsSelected = True Select Md.Name).ToList)
         Else
             cmbTypeDate.SelectedIndex = 0
             cmbArendator.SelectedIndex = 0
@@ -283,7 +285,7 @@ Public Class cnt3Bargain
     Private Sub onLostFocusMarket(sender As Object, e As RoutedEventArgs)
         If IsNothing(DirectCast(sender, ComboBox).SelectedItem) Then
             With DirectCast(sender, ComboBox)
-                Dim NewName As String = .Text.ToString
+                Dim NewName As String = .Text
                 If Not IsNothing(.Text) AndAlso .Text <> "" Then
                     NewName = Mid(NewName, 1, 250)
                     .Text = NewName
@@ -462,8 +464,8 @@ Public Class cnt3Bargain
                 End If
             End If
             viewApp()
-            ' Late-bound: the row selected in the owner grid gets the current collection.
-            parentMe.dtGridBargains.SelectedItem.Documents = mdl.TmpContract.Documents
+            ' The open tender's stored row gets the current collection.
+            mdl.TmpOwner.SelectedBargain.Documents = mdl.TmpContract.Documents
             MsgBox("Файл удален", vbInformation, "Готово")
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Ошибка")

@@ -369,6 +369,9 @@ Public Class cnt3Contract
             If Not IsNothing(mdl.TmpContract.TypeUsed) Then
                 cmbType.SelectedValue = mdl.TmpContract.TypeUsed.CodeType
             End If
+            ' The stored uses and termination reasons are shown as a tick would show them.
+            txtUsed.Text = String.Join("; ", mdl.TmpContract.Uses.Where(Function(Md) Md.isSelected).Select(Function(Md) Md.Name).ToList)
+            txtTerminations.Text = String.Join("; ", mdl.TmpContract.Terminations.Where(Function(Md) Md.isSelected).Select(Function(Md) Md.Name).ToList)
         Else
             Me.cmbType.SelectedIndex = 0
             Me.cmbArendator.SelectedIndex = 0
