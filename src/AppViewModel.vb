@@ -291,6 +291,7 @@ Partial Public Class AppViewModel
             End If
             If newValue = "" Then
                 CommonFunctions.m_ClearTenantsWithoutContracts()
+                CommonFunctions.UpdateTB()
             End If
 
             Dim tnns = From rw In Settings.ds.Tables("АрендаторыВбд")
@@ -650,7 +651,7 @@ Partial Public Class AppViewModel
             Case "stop"
                 ' Sets the refusal mark when the contract has none and clears it when it has one.
                 Dim mark As Object = If(IsNothing(TmpContract.DateDelete), CObj(stamp), Nothing)
-                If Exec(cmd, $"UPDATE Договоры SET ДатаУдаления=? WHERE {keyWhere}", KeyValues(StoredContract()).Prepend(mark)) = 0 Then
+                If Exec(cmd, $"UPDATE Договоры SET ДатаУдаления=?, ДатаРедактирования=? WHERE {keyWhere}", KeyValues(StoredContract()).Prepend(stamp).Prepend(mark)) = 0 Then
                     Throw New Exception("Сначала сохраните договор!")
                 End If
         End Select
@@ -662,7 +663,7 @@ Partial Public Class AppViewModel
                 Exec(cmd, Insert("Прекращения", keyColumns.Append("КодОснованияПрекращения")), KeyValues(TmpContract).Append(tr.Code))
             Next
         End If
-        MarkChanged()
+        MarkChanged(If(action = "new", Nothing, CType(stamp, Date?)))
     End Sub
 
     ''' <summary>
@@ -682,17 +683,21 @@ Partial Public Class AppViewModel
             Case "delete"
                 Exec(cmd, $"DELETE FROM {table} WHERE {keyWhere} AND {match}", key.Concat(matchValues))
         End Select
-        MarkChanged()
+        Dim stamp As Date = DateTime.Now
+        Exec(cmd, $"UPDATE Договоры SET ДатаРедактирования=? WHERE {keyWhere}", key.Prepend(stamp))
+        MarkChanged(stamp)
     End Sub
 
     ''' <summary>
     ''' Marks the open contract, and the owner's contract of the same key, as changed since the
-    ''' last transport file.
+    ''' last transport file; with edited, both also get it as their edit date, as stored.
     ''' </summary>
-    Private Sub MarkChanged()
+    Private Sub MarkChanged(Optional edited As Date? = Nothing)
         TmpContract.IsChanged = True
+        TmpContract.DateEdit = If(edited, TmpContract.DateEdit)
         For Each cnt In TmpOwner.Contracts.Where(Function(x) x.CheckEqual(TmpContract, "key"))
             cnt.IsChanged = True
+            cnt.DateEdit = If(edited, cnt.DateEdit)
         Next
     End Sub
 #End Region

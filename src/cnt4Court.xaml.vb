@@ -69,7 +69,6 @@ Public Class cnt4Court
                         mdl.TmpContract.Courts.Add(mdl.TmpCourt)
                         parentMe.dtGridCourts.SelectedItem = mdl.TmpCourt
                         parentMe.dtGridCourts.ScrollIntoView(mdl.TmpCourt)
-                        mdl.TmpContract.DateCreate = DateTime.Now
                         ' Switching to edit stops a later save on this panel from adding the same
                         ' TmpCourt a second time.
                         TypeWork = "edit"
