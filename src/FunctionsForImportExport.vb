@@ -14,7 +14,7 @@ Module FunctionsForImportExport
     ''' Stamps the creation date on Вход and ДатаВклФайл on the selected records, then zips the
     ''' whole database file as data.dat into a folder named for today's date.
     ''' </summary>
-    Public Function СоздатьПересФайл(Cond1 As String, Cond2 As String, dateNewFile As DateTime, ByRef nameFileZip As String) As Boolean
+    Public Function СоздатьПересФайл(Cond1 As String, Cond2 As List(Of String), dateNewFile As DateTime, ByRef nameFileZip As String) As Boolean
         Try
             Mouse.OverrideCursor = Cursors.Wait
             If Directory.Exists(pathДанныеДляПересылки) = False Then Directory.CreateDirectory(pathДанныеДляПересылки)
@@ -41,21 +41,25 @@ Module FunctionsForImportExport
                 For Each nameTable In New String() {"РеестрЛесопользователей", "Договоры", "Суды"}
                     allRec = 0
                     If nameTable = "РеестрЛесопользователей" Then
-                        ' Cond1 is pasted in as a ready list of ИНН values, and Cond2 as a
+                        ' Cond1 is pasted in as a ready list of ИНН values, and each of Cond2 as a
                         ' complete WHERE condition. The caller must supply valid SQL fragments.
                         comm.CommandText = String.Format("UPDATE {0} SET ДатаВклФайл = {1} WHERE ИНН IN ({2});", nameTable, convertDateTime(dateNewFile.ToString), Cond1)
+                        allRec = comm.ExecuteNonQuery
                     Else
-                        comm.CommandText = String.Format("UPDATE {0} SET ДатаВклФайл = {1} WHERE {2};", nameTable, convertDateTime(dateNewFile.ToString), Cond2)
+                        For Each cond In Cond2
+                            comm.CommandText = String.Format("UPDATE {0} SET ДатаВклФайл = {1} WHERE {2};", nameTable, convertDateTime(dateNewFile.ToString), cond)
+                            allRec += comm.ExecuteNonQuery
+                        Next
                     End If
-
-                    allRec = comm.ExecuteNonQuery
                     countRec.Add(nameTable, allRec)
                 Next
                 obTransaction.Commit()
                 obTransaction.Dispose()
             Catch ex As Exception
+                ' Nothing is stamped, so no file is made and the caller marks nothing.
                 obTransaction.Rollback()
                 obTransaction.Dispose()
+                Return False
             Finally
                 If connect.State = ConnectionState.Open Then connect.Close()
             End Try
@@ -246,6 +250,10 @@ Module FunctionsForImportExport
                                             comm.CommandText = String.Format("UPDATE {0} IN '{1}' SET КодАрендодателя = {2} WHERE КодАрендодателя= ? ;", nameTable, pathImpFile, maxKeyCur)
                                             comm.Parameters.AddWithValue("@keyCur", rwKey.Item(1))
                                             comm.ExecuteNonQuery()
+                                            ' The later rows that name the moved lessor follow it.
+                                            For Each rwLater As DataRow In dt.Rows
+                                                If rwLater.Item(0) = rwKey.Item(1) Then rwLater.Item(0) = maxKeyCur
+                                            Next
                                             maxKeyCur += 1
                                         End If
                                         comm.Parameters.Clear()

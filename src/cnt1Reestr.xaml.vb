@@ -199,19 +199,18 @@ Public Class cnt1Reestr
 
         Dim sINN As String
         sINN = String.Empty
-        Dim sContracts As String
-        sContracts = String.Empty
+        Dim sContracts As List(Of String)
 
 
         ' Each INN is quoted, with apostrophes doubled, and listed once; for example INNs 123, 123
         ' and 456 give '123', '456'.
         sINN = "'" + String.Join("', '", (From t In SelectedObjects Select SqlText(t(1))).Distinct.ToList) + "'"
 
-        'for contracts
-        sContracts = String.Join(" Or ", (From it In SelectedObjects
+        'for contracts: one condition each, since Access refuses a WHERE of many of them
+        sContracts = (From it In SelectedObjects
                                           Select String.Format("(ИНН='{0}' AND КодАрендодателя={1} AND КодСубъектаРФ='{2}' AND КодВидПраваПользования='{3}' AND ДатаДоговора={4} AND НомерДоговора='{5}' AND ДоговорИлиТорг='{6}' AND ТоргиСостоялись={7})",
-                                      SqlText(it(1)), CType(it(0), Contract).CurrentTenant.Id, SqlText(CType(it(0), Contract).codeSubject), SqlText(CType(it(0), Contract).TypeUsed.CodeType), convertDate(CType(it(0), Contract).DateContact.Value), SqlText(CType(it(0), Contract).NumberContact), SqlText(CType(it(0), Contract).Grade), CType(it(0), Contract).CourtWas)).ToList)
-        If sINN <> "''" Or sContracts = "" Then
+                                      SqlText(it(1)), CType(it(0), Contract).CurrentTenant.Id, SqlText(CType(it(0), Contract).codeSubject), SqlText(CType(it(0), Contract).TypeUsed.CodeType), convertDate(CType(it(0), Contract).DateContact.Value), SqlText(CType(it(0), Contract).NumberContact), SqlText(CType(it(0), Contract).Grade), CType(it(0), Contract).CourtWas)).ToList
+        If sINN <> "''" Or sContracts.Count = 0 Then
             Dim curPath As String = ""
             ' Flags change only when the file was written; after a failure the marks stay, so the
             ' same set can be tried again.
