@@ -647,7 +647,6 @@ Partial Public Class AppViewModel
                 For Each nameTable In ContractTables().Except({"Договоры", "ВидыИспользования", "Прекращения"})
                     Exec(cmd, $"UPDATE {nameTable} SET {Assign(keyColumns)} WHERE {keyWhere}", KeyValues(TmpContract).Concat(oldKey))
                 Next
-                TmpContract.DateEdit = stamp
             Case "stop"
                 ' Sets the refusal mark when the contract has none and clears it when it has one.
                 Dim mark As Object = If(IsNothing(TmpContract.DateDelete), CObj(stamp), Nothing)
