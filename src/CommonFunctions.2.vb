@@ -27,8 +27,7 @@ Partial Module CommonFunctions
             ' проверяем размер
             Dim info = New FileInfo(My.Settings("LogPath").ToString & "\" & NameLOG)
             ' mSize is taken as kilobytes, so mSize = 512 gives a limit of 524288 bytes. Once the
-            ' limit is reached, the log is copied to NameLOG.bak, and the line below still appends
-            ' to the same file.
+            ' limit is reached, the log replaces NameLOG.bak and the line below starts a new log.
             If info.Length >= mSize * 1024 Then
                 ' bak
                 Dim div As Integer = 1
@@ -42,9 +41,8 @@ Partial Module CommonFunctions
                     End If
                 Next
                 Try
-                    ' File.Copy without overwrite throws if NameLOG.bak already exists. The
-                    ' message is shown and the line is still written below.
-                    System.IO.File.Copy(My.Settings("LogPath").ToString & "\" & NameLOG, My.Settings("LogPath").ToString & "\" & NameLOG & ".bak")
+                    System.IO.File.Copy(My.Settings("LogPath").ToString & "\" & NameLOG, My.Settings("LogPath").ToString & "\" & NameLOG & ".bak", True)
+                    System.IO.File.Delete(My.Settings("LogPath").ToString & "\" & NameLOG)
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Information)
                 End Try
@@ -148,7 +146,7 @@ Partial Module CommonFunctions
     Public NameLOG As String = "Реестр.log"
 
     ''' <summary>
-    ''' Размер Log-файла в килобайтах, при котором он копируется в NameLOG.bak
+    ''' Размер Log-файла в килобайтах, при котором он переносится в NameLOG.bak
     ''' </summary>
     Public mSize As Integer = 1024
 
