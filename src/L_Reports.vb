@@ -223,6 +223,8 @@ Module L_Reports
                     End If
                 End While
                 myReader.Close()
+                ' An entry none of whose contracts made this file still takes its own row.
+                If RowWS = RowWS_2 Then RowWS = RowWS + 1
 
                 sSQL = "Select РеестрЛесопользователей.Наименование, РеестрЛесопользователей.Адрес, РеестрЛесопользователей.ИНН " & _
                                 " FROM РеестрЛесопользователей " & _
