@@ -15,7 +15,7 @@ Public Class ModeUsed
         End Get
         Set(ByVal value As String)
             _code = value
-            OnPropertyChanged("id")
+            OnPropertyChanged("Code")
         End Set
     End Property
 
@@ -26,7 +26,7 @@ Public Class ModeUsed
         End Get
         Set(ByVal value As String)
             _name = value
-            OnPropertyChanged("name")
+            OnPropertyChanged("Name")
         End Set
     End Property
 

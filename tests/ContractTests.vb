@@ -68,6 +68,17 @@ Public Class ContractTests
     End Sub
 
     <Fact>
+    Public Sub UsesAndTheirTicks_AnnounceTheirChangesUnderTheNamesTheScreensBind()
+        Dim use As New ModeUsed("01", "Заготовка древесины")
+        Dim announced As New List(Of String)
+        AddHandler use.PropertyChanged, Sub(sender, e) announced.Add(e.PropertyName)
+        use.Code = "02"
+        use.Name = "Заготовка живицы"
+        use.IsSelected = True
+        Assert.Equal({"Code", "Name", "IsSelected"}, announced)
+    End Sub
+
+    <Fact>
     Public Sub Reopening_TakesAFreshCopy_NotTheAbandonedEditsOfTheSameContractOrCourt()
         Dim stored = NewContract("1")
         Dim court As New Court(New Date(2021, 6, 1), "1", "Суд", "")
