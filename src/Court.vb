@@ -15,7 +15,8 @@ Public Class Court
             Return _isDirty
         End Get
         Set(value As Boolean)
-            SetPriperty(_isDirty, value)
+            _isDirty = value
+            OnPropertyChanged()
         End Set
     End Property
 

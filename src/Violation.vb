@@ -17,7 +17,8 @@ Public Class Violation
             Return _isDirty
         End Get
         Set(value As Boolean)
-            SetPriperty(_isDirty, value)
+            _isDirty = value
+            OnPropertyChanged()
         End Set
     End Property
 

@@ -46,6 +46,18 @@ Public Class CourtAndViolationTests
         Assert.False(mdl.CheckUniqueness(New Violation(Day1, "16-р"), "edit"))
     End Sub
 
+    <Fact>
+    Public Sub IsDirty_IsSetByAnEdit_AndClearedWhenTheSaveSetsItFalse()
+        Dim court As New Court(Day1, "1", "Суд", "")
+        Dim order As New Violation(Day1, "15-р")
+        court.NoteC = "примечание"
+        order.NumberP = "16-р"
+        Assert.True(court.IsDirty AndAlso order.IsDirty)
+        court.IsDirty = False
+        order.IsDirty = False
+        Assert.False(court.IsDirty OrElse order.IsDirty)
+    End Sub
+
     Private Shared Function ErrorOf(viol As Violation, field As String) As String
         Return viol(field)
     End Function
