@@ -193,7 +193,7 @@ Public Class cnt1Reestr
             Exit Sub
         End If
         'Only check Table
-        Dim SelectedObjects As List(Of Object()) = (From own In mdl.Owners From con In own.Contracts Where con.isIntoFile Select {con, own.INN}).ToList
+        Dim SelectedObjects As List(Of Object()) = (From own In mdl.Owners Where Not IsNothing(own.Contracts) From con In own.Contracts Where con.isIntoFile Select {con, own.INN}).ToList
 
         If SelectedObjects.Count = 0 Then MsgBox("Вы должны выбрать договоры", MsgBoxStyle.Information, "") : Exit Sub
 
