@@ -152,9 +152,9 @@ Public Class cnt3Bargain
             With DirectCast(sender, ComboBox)
                 Dim NewName As String = .Text
                 If Not IsNothing(.Text) AndAlso .Text <> "" Then
-                    ' Keeps Latin and Cyrillic letters, digits, hyphen and space. Leading
+                    ' Keeps Latin and Cyrillic letters (ё/Ё too), digits, hyphen and space. Leading
                     ' non-letters are then cut. Example: "  12 ООО «Луч»" becomes "ООО Луч".
-                    Dim r As New Regex("[^a-zA-Zа-яА-Я0-9- ]")
+                    Dim r As New Regex("[^a-zA-Zа-яА-ЯёЁ0-9- ]")
                     NewName = r.Replace(NewName, "")
                     Dim i As Integer = 0
                     For iStart As Integer = 0 To Len(NewName) - 1
@@ -224,7 +224,7 @@ Public Class cnt3Bargain
                Or txtLotContract.Text.ToString = "" _
                Or cmbArendator.Text = "" _
                Or txtUsed.Text = "" And cmbType.Text = "" _
-               Or IsNothing(mdl.TmpContract.WWW) _
+               Or mdl.TmpContract.WWW = "" _
                Or IsNothing(mdl.TmpContract.Uses) _
                 Then Return False
             Return True
@@ -461,12 +461,12 @@ Public Class cnt3Bargain
                 If mdl.updateDate("document", "delete") Then
                     mdl.TmpContract.Documents.Remove(mdl.TmpContract.SelectedDocument)
                     mdl.TmpContract.SelectedDocument = Nothing
+                    MsgBox("Файл удален", vbInformation, "Готово")
                 End If
             End If
             viewApp()
             ' The open tender's stored row gets the current collection.
             mdl.TmpOwner.SelectedBargain.Documents = mdl.TmpContract.Documents
-            MsgBox("Файл удален", vbInformation, "Готово")
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Ошибка")
         End Try

@@ -213,7 +213,7 @@ Public Class cnt3Contract
 
                     If textBranch <> "" Then
                         If Not exist Then
-                            mdl.Branches.Add(New Branch("", ""))
+                            mdl.Branches.Add(New Branch(textBranch, ""))
 
                             cmbBranch.SelectedValue = (From tn In mdl.Branches
                                                              Where tn.Name = textBranch
@@ -682,9 +682,9 @@ Public Class cnt3Contract
 
     ''' <summary>
     ''' Cleans a typed branch name before it is kept. The regex removes everything except Latin and
-    ''' Cyrillic letters, digits, hyphen and space, and ё/Ё fall outside а-я/А-Я, so they are
-    ''' removed too. The name then starts at its first letter and is cut to 250 characters, e.g. "
-    ''' 12-Северный!" becomes "Северный". If no letter is left the box is cleared.
+    ''' Cyrillic letters (ё/Ё included), digits, hyphen and space. The name then starts at its first
+    ''' letter and is cut to 250 characters, e.g. " 12-Северный!" becomes "Северный". If no letter
+    ''' is left the box is cleared.
     ''' </summary>
     Private Sub onLostFocusBranch(sender As Object, e As RoutedEventArgs)
         Dim cm As ComboBox = CType(sender, ComboBox)
@@ -693,7 +693,7 @@ Public Class cnt3Contract
             Dim textBranch = cm.Text
             If Not IsNothing(cm.Text) Then
                 If cm.Text <> "" Then
-                    Dim reg As Regex = New Regex("[^a-zA-Zа-яА-Я0-9- ]")
+                    Dim reg As Regex = New Regex("[^a-zA-Zа-яА-ЯёЁ0-9- ]")
                     textBranch = reg.Replace(textBranch, "") 'удаление недопустимых символов
 
                     Dim indBegin% = 0
@@ -876,12 +876,11 @@ Public Class cnt3Contract
                 If mdl.updateDate("document", "delete") Then
                     mdl.TmpContract.Documents.Remove(mdl.TmpContract.SelectedDocument)
                     mdl.TmpContract.SelectedDocument = Nothing
-
+                    MsgBox("Файл удален", vbInformation, "Готово")
                 End If
 
             End If
             viewExpaders()
-            MsgBox("Файл удален", vbInformation, "Готово")
 
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Ошибка")

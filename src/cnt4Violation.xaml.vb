@@ -81,10 +81,14 @@ Public Class cnt4Violation
                         mdl.TmpContract.SelectedViolation.MakeEqual(mdl.TmpViolation)
                     End If
                     mdl.TmpViolation.IsDirty = False
+                Else
+                    Exit Sub
                 End If
+            Else
+                Exit Sub
             End If
         End If
-        ' This runs on every path, so a refused or failed save still closes this panel.
+        ' «Назад» and a stored save close this panel; a refused or failed save keeps its entries.
         parentMe.ViewPage("all", "back")
         Me.parentMe.AreaData.Content = Nothing
     End Sub
