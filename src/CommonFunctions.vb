@@ -82,6 +82,8 @@ Module CommonFunctions
         Catch ex As Exception
             MsgBox(ex.Message, 48, "Error")
             Return False
+        Finally
+            If connect.State = ConnectionState.Open Then connect.Close()
         End Try
 
     End Function
@@ -352,7 +354,7 @@ Module CommonFunctions
     Public Function __getTemplateXLS(Optional ByVal nameTemplate As String = "") As Boolean
         Try
             Dim binaryFile As Byte() = Nothing
-            nameTemplate = Shablon_Reestr
+            If nameTemplate = "" Then nameTemplate = Shablon_Reestr
             If connect.State <> ConnectionState.Open Then connect.Open()
             If Not Directory.Exists(pathДанныеДляПересылки) Then
                 Directory.CreateDirectory(pathДанныеДляПересылки)

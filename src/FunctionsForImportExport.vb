@@ -20,7 +20,7 @@ Module FunctionsForImportExport
             If Directory.Exists(pathДанныеДляПересылки) = False Then Directory.CreateDirectory(pathДанныеДляПересылки)
 
             ' Apostrophes are dropped from the subject name here. Other characters invalid in file
-            ' names are stripped at 63.
+            ' names are stripped before the archive's path is built.
             Dim fileName = String.Format("BD_РЕЕСТР_v{1}_{2}", appTitle.Substring(4), appVersison, __nameSubj__.Replace("'", ""))
 
             Dim comm As New OleDbCommand
@@ -68,10 +68,10 @@ Module FunctionsForImportExport
             ' and day are zero-padded to two digits.
             Dim pathToArchive1 As String = pathДанныеДляПересылки & String.Format("\{0}_{1}_{2}", Year(Now).ToString, Month(Now).ToString.PadLeft(2, "0"), Day(Now).ToString.PadLeft(2, "0"))
             Directory.CreateDirectory(pathToArchive1)
+            fileName = GetValidFileName(fileName)
             Dim pathZipFile As String = String.Format(pathToArchive1 & "\{0}.zip", fileName)
             If File.Exists(pathZipFile) = True Then File.Delete(pathZipFile)
 
-            fileName = GetValidFileName(fileName)
             Dim pathDataFile As String = pathToArchive1 & "\data.dat"
             If File.Exists(pathDataFile) = True Then File.Delete(pathDataFile)
 
@@ -113,7 +113,7 @@ Module FunctionsForImportExport
 
         Dim error_ As Boolean = False
         Dim nameCurFile As String = ""
-        Dim successLoad As Boolean = True
+        Dim successLoad As Boolean = False
         Dim successfully As Integer = 0
         Dim successUpload As Integer = 0
         Dim error_upload As Integer = 0
@@ -234,9 +234,8 @@ Module FunctionsForImportExport
 
                                     ' The next free code lies above the largest code in both
                                     ' files. For example, an imported maximum of 12 and a local
-                                    ' maximum of 15 give 16. When either maximum is Null, the IIf
-                                    ' condition is not true and Cur.MaxKey2+1 is taken.
-                                    comm.CommandText = String.Format("SELECT IIf(Upd.MaxKey1>Cur.MaxKey2,Upd.MaxKey1+1,Cur.MaxKey2+1) AS MaxKey FROM (SELECT Max(КодАрендодателя) AS MaxKey1 FROM Арендодатели IN '{1}')  AS Upd, (SELECT Max(КодАрендодателя) AS MaxKey2 FROM {0})  AS Cur;", nameTable, pathImpFile)
+                                    ' maximum of 15 give 16. An empty table counts as a maximum of 0.
+                                    comm.CommandText = String.Format("SELECT IIf(Upd.MaxKey1>Cur.MaxKey2,Upd.MaxKey1+1,Cur.MaxKey2+1) AS MaxKey FROM (SELECT IIf(Max(КодАрендодателя) Is Null,0,Max(КодАрендодателя)) AS MaxKey1 FROM Арендодатели IN '{1}')  AS Upd, (SELECT IIf(Max(КодАрендодателя) Is Null,0,Max(КодАрендодателя)) AS MaxKey2 FROM {0})  AS Cur;", nameTable, pathImpFile)
                                     Dim maxKeyCur As Integer = CInt(comm.ExecuteScalar())
                                     For Each rwKey As DataRow In dt.Rows
                                         comm.CommandText = String.Format("SELECT COUNT(*) FROM {0} IN '{1}' WHERE КодАрендодателя = ?;", nameTable, pathImpFile)
