@@ -15,7 +15,7 @@ Partial Public Class AppViewModel
         End If
     End Sub
 
-    Protected Function SetPriperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
+    Protected Function SetProperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
         If EqualityComparer(Of T).Default.Equals(storage, value) Then
             Return False
         End If
@@ -33,7 +33,7 @@ Partial Public Class AppViewModel
             Return _owners
         End Get
         Set(ByVal value As ObservableCollection(Of Owner))
-            SetPriperty(_owners, value)
+            SetProperty(_owners, value)
         End Set
     End Property
 
@@ -46,7 +46,7 @@ Partial Public Class AppViewModel
             Return _selectedOwner
         End Get
         Set(ByVal value As Owner)
-            SetPriperty(_selectedOwner, value)
+            SetProperty(_selectedOwner, value)
         End Set
     End Property
 
@@ -59,7 +59,7 @@ Partial Public Class AppViewModel
             Return _tmpOwner
         End Get
         Set(ByVal value As Owner)
-            SetPriperty(_tmpOwner, value)
+            SetProperty(_tmpOwner, value)
         End Set
     End Property
 
@@ -72,7 +72,7 @@ Partial Public Class AppViewModel
             Return _tmpContract
         End Get
         Set(ByVal value As Contract)
-            SetPriperty(_tmpContract, value)
+            SetProperty(_tmpContract, value)
         End Set
     End Property
 
@@ -85,7 +85,7 @@ Partial Public Class AppViewModel
             Return _tmpCourt
         End Get
         Set(ByVal value As Court)
-            SetPriperty(_tmpCourt, value)
+            SetProperty(_tmpCourt, value)
         End Set
     End Property
 
@@ -98,7 +98,7 @@ Partial Public Class AppViewModel
             Return _tmpViolation
         End Get
         Set(ByVal value As Violation)
-            SetPriperty(_tmpViolation, value)
+            SetProperty(_tmpViolation, value)
         End Set
     End Property
 
@@ -111,7 +111,7 @@ Partial Public Class AppViewModel
             Return _counterContracts
         End Get
         Set(ByVal value As Integer)
-            SetPriperty(_counterContracts, value)
+            SetProperty(_counterContracts, value)
         End Set
     End Property
 
@@ -124,7 +124,7 @@ Partial Public Class AppViewModel
             Return _tenants
         End Get
         Set(ByVal value As ObservableCollection(Of Tenant))
-            SetPriperty(_tenants, value)
+            SetProperty(_tenants, value)
         End Set
     End Property
 
@@ -137,7 +137,7 @@ Partial Public Class AppViewModel
             Return _branches
         End Get
         Set(ByVal value As ObservableCollection(Of Branch))
-            SetPriperty(_branches, value)
+            SetProperty(_branches, value)
         End Set
     End Property
 
@@ -150,7 +150,7 @@ Partial Public Class AppViewModel
             Return _marketPlaces
         End Get
         Set(ByVal value As ObservableCollection(Of String))
-            SetPriperty(_marketPlaces, value)
+            SetProperty(_marketPlaces, value)
         End Set
     End Property
 
@@ -163,7 +163,7 @@ Partial Public Class AppViewModel
             Return _typesUsed
         End Get
         Set(ByVal value As ObservableCollection(Of TypeUse))
-            SetPriperty(_typesUsed, value)
+            SetProperty(_typesUsed, value)
         End Set
     End Property
 
@@ -176,7 +176,7 @@ Partial Public Class AppViewModel
             Return _isExport
         End Get
         Set(ByVal value As Boolean)
-            SetPriperty(_isExport, value)
+            SetProperty(_isExport, value)
         End Set
     End Property
     ''' <summary>
@@ -188,7 +188,7 @@ Partial Public Class AppViewModel
             Return _filterString
         End Get
         Set(ByVal value As String)
-            SetPriperty(_filterString, If(value, String.Empty))
+            SetProperty(_filterString, If(value, String.Empty))
             ApplyFilter()
         End Set
     End Property
@@ -199,7 +199,7 @@ Partial Public Class AppViewModel
     End Sub
 #End Region
 
-#Region "Funcations"
+#Region "Functions"
     Public Sub UpdateCountDogs()
         ' Reset before summing. Owners whose Contracts is Nothing add zero.
         CounterContracts = 0

@@ -96,11 +96,11 @@ Partial Module CommonFunctions
         End Try
 
         ' When flCheck is set, the version read above is not returned; the caller gets
-        ' ForChechUpdate after the update check.
+        ' ForCheckUpdate after the update check.
         If flCheck Then
             ' проверяем обновления
             L_CheckUpdate(400)
-            Return ForChechUpdate
+            Return ForCheckUpdate
         Else
             GetVerApp = data
         End If
@@ -153,7 +153,7 @@ Partial Module CommonFunctions
     ''' <summary>
     ''' Версия, которую GetVerApp(True) возвращает после проверки обновлений
     ''' </summary>
-    Public ForChechUpdate As String = String.Empty
+    Public ForCheckUpdate As String = String.Empty
 
     ''' <summary>
     ''' Строка подключения, на которой остановился m_Connections
@@ -185,7 +185,7 @@ Partial Module CommonFunctions
     ''' Источник обновлений нигде не указан, поэтому новейшая известная версия - текущая.
     ''' </summary>
     Public Sub L_CheckUpdate(timeout As Integer)
-        ForChechUpdate = GetVerApp(False)
+        ForCheckUpdate = GetVerApp(False)
     End Sub
 #End Region
 

@@ -30,7 +30,7 @@ Public Class Contract
             Return _inn
         End Get
         Set(ByVal value As String)
-            SetPriperty(_inn, value)
+            SetProperty(_inn, value)
         End Set
     End Property
 
@@ -43,7 +43,7 @@ Public Class Contract
             Return _numberContact
         End Get
         Set(ByVal value As String)
-            SetPriperty(_numberContact, value)
+            SetProperty(_numberContact, value)
         End Set
     End Property
 
@@ -56,7 +56,7 @@ Public Class Contract
             Return _dateContact
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateContact, value)
+            SetProperty(_dateContact, value)
         End Set
     End Property
 
@@ -69,7 +69,7 @@ Public Class Contract
             Return _grade
         End Get
         Set(ByVal value As String)
-            SetPriperty(_grade, value)
+            SetProperty(_grade, value)
         End Set
     End Property
 
@@ -82,7 +82,7 @@ Public Class Contract
             Return _courtWas
         End Get
         Set(ByVal value As Boolean)
-            SetPriperty(_courtWas, value)
+            SetProperty(_courtWas, value)
         End Set
     End Property
 
@@ -95,7 +95,7 @@ Public Class Contract
             Return _currentTenant
         End Get
         Set(ByVal value As Tenant)
-            SetPriperty(_currentTenant, value)
+            SetProperty(_currentTenant, value)
         End Set
     End Property
 
@@ -108,7 +108,7 @@ Public Class Contract
             Return _codeSubject
         End Get
         Set(ByVal value As String)
-            SetPriperty(_codeSubject, value)
+            SetProperty(_codeSubject, value)
         End Set
     End Property
 
@@ -121,7 +121,7 @@ Public Class Contract
             Return _typeUsed
         End Get
         Set(ByVal value As TypeUse)
-            SetPriperty(_typeUsed, value)
+            SetProperty(_typeUsed, value)
         End Set
     End Property
 
@@ -134,7 +134,7 @@ Public Class Contract
             Return _uses
         End Get
         Set(ByVal value As ObservableCollection(Of ModeUsed))
-            SetPriperty(_uses, value)
+            SetProperty(_uses, value)
         End Set
     End Property
 
@@ -147,7 +147,7 @@ Public Class Contract
             Return _terminations
         End Get
         Set(ByVal value As ObservableCollection(Of Termination))
-            SetPriperty(_terminations, value)
+            SetProperty(_terminations, value)
         End Set
     End Property
 
@@ -157,7 +157,7 @@ Public Class Contract
             Return _isBranched
         End Get
         Set(ByVal value As Boolean)
-            SetPriperty(_isBranched, value)
+            SetProperty(_isBranched, value)
         End Set
     End Property
 
@@ -170,7 +170,7 @@ Public Class Contract
             Return _currentBranch
         End Get
         Set(ByVal value As Branch)
-            SetPriperty(_currentBranch, value)
+            SetProperty(_currentBranch, value)
         End Set
     End Property
 
@@ -183,7 +183,7 @@ Public Class Contract
             Return _www
         End Get
         Set(ByVal value As String)
-            SetPriperty(_www, value)
+            SetProperty(_www, value)
         End Set
     End Property
 
@@ -196,7 +196,7 @@ Public Class Contract
             Return _numberOrder
         End Get
         Set(ByVal value As String)
-            SetPriperty(_numberOrder, value)
+            SetProperty(_numberOrder, value)
         End Set
     End Property
 
@@ -209,7 +209,7 @@ Public Class Contract
             Return _dateOrder
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateOrder, value)
+            SetProperty(_dateOrder, value)
         End Set
     End Property
 
@@ -222,7 +222,7 @@ Public Class Contract
             Return _dateViolation
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateViolation, value)
+            SetProperty(_dateViolation, value)
         End Set
     End Property
 
@@ -235,7 +235,7 @@ Public Class Contract
             Return _note
         End Get
         Set(ByVal value As String)
-            SetPriperty(_note, value)
+            SetProperty(_note, value)
         End Set
     End Property
 
@@ -248,7 +248,7 @@ Public Class Contract
             Return _measures
         End Get
         Set(ByVal value As String)
-            SetPriperty(_measures, value)
+            SetProperty(_measures, value)
         End Set
     End Property
 
@@ -261,7 +261,7 @@ Public Class Contract
             Return _reasons
         End Get
         Set(ByVal value As String)
-            SetPriperty(_reasons, value)
+            SetProperty(_reasons, value)
         End Set
     End Property
 
@@ -274,7 +274,7 @@ Public Class Contract
             Return _courts
         End Get
         Set(ByVal value As ObservableCollection(Of Court))
-            SetPriperty(_courts, value)
+            SetProperty(_courts, value)
         End Set
     End Property
 
@@ -297,7 +297,7 @@ Public Class Contract
             Return _violations
         End Get
         Set(ByVal value As ObservableCollection(Of Violation))
-            SetPriperty(_violations, value)
+            SetProperty(_violations, value)
         End Set
     End Property
 
@@ -320,7 +320,7 @@ Public Class Contract
             Return _documents
         End Get
         Set(ByVal value As ObservableCollection(Of DocumentPDF))
-            SetPriperty(_documents, value)
+            SetProperty(_documents, value)
         End Set
     End Property
 
@@ -343,7 +343,7 @@ Public Class Contract
             Return _dateCreate
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateCreate, value)
+            SetProperty(_dateCreate, value)
         End Set
     End Property
 
@@ -356,7 +356,7 @@ Public Class Contract
             Return _dateEdit
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateEdit, value)
+            SetProperty(_dateEdit, value)
         End Set
     End Property
 
@@ -369,7 +369,7 @@ Public Class Contract
             Return _dateDelete
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateDelete, value)
+            SetProperty(_dateDelete, value)
         End Set
     End Property
 
@@ -382,7 +382,7 @@ Public Class Contract
             Return _dateToFile
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateToFile, value)
+            SetProperty(_dateToFile, value)
         End Set
     End Property
 
@@ -395,7 +395,7 @@ Public Class Contract
             Return _isChanged
         End Get
         Set(ByVal value As Boolean)
-            SetPriperty(_isChanged, value)
+            SetProperty(_isChanged, value)
         End Set
     End Property
 
@@ -408,7 +408,7 @@ Public Class Contract
             Return _isIntoFile
         End Get
         Set(ByVal value As Boolean)
-            SetPriperty(_isIntoFile, value)
+            SetProperty(_isIntoFile, value)
         End Set
     End Property
     ''' <summary>
@@ -497,7 +497,7 @@ Public Class Contract
     ''' <summary>
     ''' For the stored fields: notifies and sets IsDirty only when the value really changes.
     ''' </summary>
-    Protected Function SetPriperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
+    Protected Function SetProperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
         If Not SetSelected(storage, value, propertyName) Then Return False
         _isDirty = True
         Return True

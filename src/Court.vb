@@ -26,7 +26,7 @@ Public Class Court
             Return _dateC
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateC, value)
+            SetProperty(_dateC, value)
         End Set
     End Property
 
@@ -36,7 +36,7 @@ Public Class Court
             Return _numberC
         End Get
         Set(ByVal value As String)
-            SetPriperty(_numberC, value)
+            SetProperty(_numberC, value)
         End Set
     End Property
 
@@ -46,7 +46,7 @@ Public Class Court
             Return _nameC
         End Get
         Set(ByVal value As String)
-            SetPriperty(_nameC, value)
+            SetProperty(_nameC, value)
         End Set
     End Property
 
@@ -56,7 +56,7 @@ Public Class Court
             Return _noteC
         End Get
         Set(ByVal value As String)
-            SetPriperty(_noteC, value)
+            SetProperty(_noteC, value)
         End Set
     End Property
 
@@ -113,7 +113,7 @@ Public Class Court
     ''' <summary>
     ''' Marks the object dirty only when a value really changes.
     ''' </summary>
-    Protected Function SetPriperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
+    Protected Function SetProperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
         If EqualityComparer(Of T).Default.Equals(storage, value) Then
             Return False
         End If

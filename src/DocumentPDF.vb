@@ -14,7 +14,7 @@ Public Class DocumentPDF
             Return _name
         End Get
         Set(ByVal value As String)
-            SetPriperty(_name, value)
+            SetProperty(_name, value)
         End Set
     End Property
 
@@ -24,7 +24,7 @@ Public Class DocumentPDF
             Return _dateDoc
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateDoc, value)
+            SetProperty(_dateDoc, value)
         End Set
     End Property
 
@@ -34,7 +34,7 @@ Public Class DocumentPDF
             Return _dataFile
         End Get
         Set(ByVal value As Byte())
-            SetPriperty(_dataFile, value)
+            SetProperty(_dataFile, value)
         End Set
     End Property
 
@@ -57,7 +57,7 @@ Public Class DocumentPDF
         Me.DataFile = obj.DataFile
     End Sub
 
-    Protected Function SetPriperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
+    Protected Function SetProperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
         If EqualityComparer(Of T).Default.Equals(storage, value) Then
             Return False
         End If

@@ -21,7 +21,7 @@ Module FunctionsForImportExport
 
             ' Apostrophes are dropped from the subject name here. Other characters invalid in file
             ' names are stripped before the archive's path is built.
-            Dim fileName = String.Format("BD_РЕЕСТР_v{1}_{2}", appTitle.Substring(4), appVersison, __nameSubj__.Replace("'", ""))
+            Dim fileName = String.Format("BD_РЕЕСТР_v{1}_{2}", appTitle.Substring(4), appVersion, __nameSubj__.Replace("'", ""))
 
             Dim comm As New OleDbCommand
             Dim allRec As Integer = 0
@@ -106,10 +106,10 @@ Module FunctionsForImportExport
     End Function
 
     ''' <summary>
-    ''' When tumblr is True, this asks for confirmation and replaces data. When it is False, it
+    ''' When replaceData is True, this asks for confirmation and replaces data. When it is False, it
     ''' merges without asking. Returns False on cancel, on a failed check or on a failed load.
     ''' </summary>
-    Public Function Импорт(Optional tumblr As Boolean = True) As Boolean
+    Public Function Импорт(Optional replaceData As Boolean = True) As Boolean
 
         Dim error_ As Boolean = False
         Dim nameCurFile As String = ""
@@ -123,7 +123,7 @@ Module FunctionsForImportExport
 
         Try
             Mouse.OverrideCursor = Cursors.Wait
-            If tumblr Then
+            If replaceData Then
                 If MessageBox.Show("Внимание!" & vbCrLf & "Все данные в текущей бд будут удалены!" & vbCrLf & "Вы уверены, что готовы приступить к импорту информации?", "Удаление и импорт", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.No Then Return False
             End If
             Dim dialog As New System.Windows.Forms.OpenFileDialog
@@ -161,7 +161,7 @@ Module FunctionsForImportExport
                     Else
                         pathImpFile = dialog.FileName
                     End If
-                    WriterTXT(fileProcolLoad, "", False)
+                    WriterTXT(fileProtocolLoad, "", False)
                     If connect.State = ConnectionState.Open = False Then connect.Open()
                     Dim comm As New OleDbCommand
                     comm.Connection = connect
@@ -176,11 +176,11 @@ Module FunctionsForImportExport
                     ' message written to the protocol.
                     error_message = ПроверкаНаДостоверность(pathImpFile)
                     If error_message.Length > 0 Then
-                        WriterTXT(fileProcolLoad, "".PadLeft(90, "-"), True)
-                        WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ДАТА:", "".PadLeft(11, " "), Now.ToString("yyyy.MM.dd HH:mm")), True)
-                        WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ДЕЙСТВИЕ:", "".PadLeft(7, " "), "Импорт информации"), True)
-                        WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ФАЙЛ:", "".PadLeft(11, " "), pathImpFile), True)
-                        WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ОШИБКА:", "".PadLeft(11, " "), error_message), True)
+                        WriterTXT(fileProtocolLoad, "".PadLeft(90, "-"), True)
+                        WriterTXT(fileProtocolLoad, String.Format("{0}{1}{2}", "ДАТА:", "".PadLeft(11, " "), Now.ToString("yyyy.MM.dd HH:mm")), True)
+                        WriterTXT(fileProtocolLoad, String.Format("{0}{1}{2}", "ДЕЙСТВИЕ:", "".PadLeft(7, " "), "Импорт информации"), True)
+                        WriterTXT(fileProtocolLoad, String.Format("{0}{1}{2}", "ФАЙЛ:", "".PadLeft(11, " "), pathImpFile), True)
+                        WriterTXT(fileProtocolLoad, String.Format("{0}{1}{2}", "ОШИБКА:", "".PadLeft(11, " "), error_message), True)
                         error_upload += 1
                         obTransaction.Rollback()
                         obTransaction.Dispose()
@@ -188,10 +188,10 @@ Module FunctionsForImportExport
                         Return False
                     End If
                     Mouse.OverrideCursor = Cursors.Wait
-                    WriterTXT(fileProcolLoad, "".PadLeft(90, "-"), True)
-                    WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ДАТА:", "".PadLeft(11, " "), Now.ToString("yyyy.MM.dd HH:mm")), True)
-                    WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ДЕЙСТВИЕ:", "".PadLeft(7, " "), "Импорт информации"), True)
-                    WriterTXT(fileProcolLoad, String.Format("{0}{1}{2}", "ФАЙЛ:", "".PadLeft(11, " "), pathImpFile), True)
+                    WriterTXT(fileProtocolLoad, "".PadLeft(90, "-"), True)
+                    WriterTXT(fileProtocolLoad, String.Format("{0}{1}{2}", "ДАТА:", "".PadLeft(11, " "), Now.ToString("yyyy.MM.dd HH:mm")), True)
+                    WriterTXT(fileProtocolLoad, String.Format("{0}{1}{2}", "ДЕЙСТВИЕ:", "".PadLeft(7, " "), "Импорт информации"), True)
+                    WriterTXT(fileProtocolLoad, String.Format("{0}{1}{2}", "ФАЙЛ:", "".PadLeft(11, " "), pathImpFile), True)
                     Try
                         ' A termination order may lack its number or date: with & '' two empty
                         ' values match, so a merge does not insert the same order again.
@@ -215,7 +215,7 @@ Module FunctionsForImportExport
                         Mouse.OverrideCursor = Cursors.Wait
                         For Each nameTable As String In listTablesMain
                             rowAffectMain = 0
-                            If tumblr = False Then
+                            If replaceData = False Then
                                 If nameTable <> "Арендодатели" Then
                                     ' cond.Item throws for any table in listTablesMain other than
                                     ' Арендодатели that has no entry in cond. The whole merge then
@@ -311,10 +311,10 @@ Module FunctionsForImportExport
                         successLoad = True
                         obTransaction.Commit()
                         obTransaction.Dispose()
-                        WriterTXT(fileProcolLoad, "Успешно", True)
+                        WriterTXT(fileProtocolLoad, "Успешно", True)
                         successUpload += 1
                     Catch ex As Exception
-                        WriterTXT(fileProcolLoad, "Ошибка! " & ex.Message, True)
+                        WriterTXT(fileProtocolLoad, "Ошибка! " & ex.Message, True)
                         obTransaction.Rollback()
                         obTransaction.Dispose()
                         successLoad = False
@@ -332,7 +332,7 @@ Module FunctionsForImportExport
         Finally
             ' The protocol opens after any attempt in which a file was chosen, including a failed
             ' one.
-            If isOpen Then Process.Start(fileProcolLoad)
+            If isOpen Then Process.Start(fileProtocolLoad)
             If connect.State = ConnectionState.Open Then connect.Close()
             Mouse.OverrideCursor = Cursors.Arrow
         End Try

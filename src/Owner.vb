@@ -15,7 +15,7 @@ Public Class Owner
             Return _inn
         End Get
         Set(ByVal value As String)
-            SetPriperty(_inn, value)
+            SetProperty(_inn, value)
         End Set
     End Property
 
@@ -25,7 +25,7 @@ Public Class Owner
             Return _name
         End Get
         Set(ByVal value As String)
-            SetPriperty(_name, value)
+            SetProperty(_name, value)
         End Set
     End Property
 
@@ -38,7 +38,7 @@ Public Class Owner
             Return _lastname
         End Get
         Set(ByVal value As String)
-            SetPriperty(_lastname, value)
+            SetProperty(_lastname, value)
         End Set
     End Property
 
@@ -48,7 +48,7 @@ Public Class Owner
             Return _address
         End Get
         Set(ByVal value As String)
-            SetPriperty(_address, value)
+            SetProperty(_address, value)
         End Set
     End Property
 
@@ -58,7 +58,7 @@ Public Class Owner
             Return _contracts
         End Get
         Set(ByVal value As ObservableCollection(Of Contract))
-            SetPriperty(_contracts, value)
+            SetProperty(_contracts, value)
         End Set
     End Property
 
@@ -68,7 +68,7 @@ Public Class Owner
             Return _selectedContract
         End Get
         Set(ByVal value As Contract)
-            SetPriperty(_selectedContract, value)
+            SetProperty(_selectedContract, value)
         End Set
     End Property
 
@@ -78,7 +78,7 @@ Public Class Owner
             Return _selectedBargain
         End Get
         Set(ByVal value As Contract)
-            SetPriperty(_selectedBargain, value)
+            SetProperty(_selectedBargain, value)
         End Set
     End Property
 
@@ -91,7 +91,7 @@ Public Class Owner
             Return _dateToFile
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateToFile, value)
+            SetProperty(_dateToFile, value)
         End Set
     End Property
 
@@ -104,7 +104,7 @@ Public Class Owner
             Return _isNewDirty
         End Get
         Set(ByVal value As Boolean)
-            SetPriperty(_isNewDirty, value)
+            SetProperty(_isNewDirty, value)
         End Set
     End Property
 
@@ -139,7 +139,7 @@ Public Class Owner
         Me.IsNewDirty = obj.IsNewDirty
     End Sub
 
-    Protected Function SetPriperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
+    Protected Function SetProperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
         If EqualityComparer(Of T).Default.Equals(storage, value) Then
             Return False
         End If

@@ -4,9 +4,9 @@ Imports System.Xml
 
 ''' <summary>
 ''' Fields here are initialized once, in the order written, when the module is first used, so a
-''' derived value must come after the values it reads. strНадписьОбОрганизации uses appVersison, the
+''' derived value must come after the values it reads. strНадписьОбОрганизации uses appVersion, the
 ''' two connection strings use nameBD, and the folder and log paths use appPath. Reassigning
-''' appVersison, nameBD or appPath later leaves those derived strings unchanged. appPath is a copy
+''' appVersion, nameBD or appPath later leaves those derived strings unchanged. appPath is a copy
 ''' of the current directory taken at that first use, so changing the current directory afterwards
 ''' does not move the paths. The JET string puts the file name in quotes and the ACE string does
 ''' not. listDictQuer and listDictName match by position: the query at each index reads the table
@@ -22,7 +22,7 @@ Module Settings
     ''' <summary>
     ''' версия приложения
     ''' </summary>
-    Public appVersison As String = "1.1"
+    Public appVersion As String = "1.1"
 
     ''' <summary>
     ''' Строка комментариев для заголовка 
@@ -37,7 +37,7 @@ Module Settings
     ''' <summary>
     ''' Надпись о полной версии программы
     ''' </summary>
-    Public strНадписьОбОрганизации As String = String.Format("© Организация-пример, 2017 (версия {0}) {1}Инф. поддержка (000) 000 00 01{1}Тех. поддержка:  (000) 000 00 02", appVersison, vbNewLine)
+    Public strНадписьОбОрганизации As String = String.Format("© Организация-пример, 2017 (версия {0}) {1}Инф. поддержка (000) 000 00 01{1}Тех. поддержка:  (000) 000 00 02", appVersion, vbNewLine)
 
     ''' <summary>
     ''' Название файла базы данных
@@ -93,12 +93,12 @@ Module Settings
     ''' <summary>
     ''' Файл результатов необработанных записей
     ''' </summary>
-    Public fileProcolErrors As String = appPath & "\Ошибки.txt"
+    Public fileProtocolErrors As String = appPath & "\Ошибки.txt"
 
     ''' <summary>
     ''' Файл результатов загрузки данных
     ''' </summary>
-    Public fileProcolLoad As String = appPath & "\ПротоколЗагрузки.txt"
+    Public fileProtocolLoad As String = appPath & "\ПротоколЗагрузки.txt"
 
     ''' <summary>
     ''' Экземпляр подключения для записи в БД 

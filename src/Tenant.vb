@@ -13,7 +13,7 @@ Public Class Tenant
             Return _id
         End Get
         Set(ByVal value As Integer)
-            SetPriperty(_id, value)
+            SetProperty(_id, value)
         End Set
     End Property
 
@@ -26,7 +26,7 @@ Public Class Tenant
             ' A Nothing name is ignored and the old value is kept, so Name starts and stays
             ' non-Nothing.
             If Not IsNothing(value) Then
-                SetPriperty(_name, value)
+                SetProperty(_name, value)
             End If
         End Set
     End Property
@@ -57,7 +57,7 @@ Public Class Tenant
     ''' Returns False and raises nothing when the value is equal. Otherwise it stores, notifies and
     ''' returns True.
     ''' </summary>
-    Protected Function SetPriperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
+    Protected Function SetProperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
         If EqualityComparer(Of T).Default.Equals(storage, value) Then
             Return False
         End If

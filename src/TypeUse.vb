@@ -103,15 +103,15 @@ Public Class TypeUse
 
     Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
         ' Throws InvalidCastException when obj is not a TypeUse.
-        Dim todoitem As TypeUse = CType(obj, TypeUse)
+        Dim other As TypeUse = CType(obj, TypeUse)
         Dim temp As Integer
-        If todoitem IsNot Nothing Then
-            If Me.CodeType = todoitem.CodeType Then
+        If other IsNot Nothing Then
+            If Me.CodeType = other.CodeType Then
                 ' For equal codes, the order is the culture-sensitive String.CompareTo of
                 ' NameType. NameType must not be Nothing here.
-                temp = Me.NameType.CompareTo(todoitem.NameType)
+                temp = Me.NameType.CompareTo(other.NameType)
             Else
-                temp = Me.CodeType.CompareTo(todoitem.CodeType)
+                temp = Me.CodeType.CompareTo(other.CodeType)
             End If
         End If
         Return temp

@@ -28,7 +28,7 @@ Public Class Violation
             Return _numberP
         End Get
         Set(ByVal value As String)
-            SetPriperty(_numberP, value)
+            SetProperty(_numberP, value)
         End Set
     End Property
 
@@ -41,7 +41,7 @@ Public Class Violation
             Return _dateP
         End Get
         Set(ByVal value As Date?)
-            SetPriperty(_dateP, value)
+            SetProperty(_dateP, value)
         End Set
     End Property
 
@@ -108,7 +108,7 @@ Public Class Violation
     ''' Marks the object dirty only when a value really changes. The flag is written to its field,
     ''' so no event fires for IsDirty.
     ''' </summary>
-    Protected Function SetPriperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
+    Protected Function SetProperty(Of T)(ByRef storage As T, value As T, <CallerMemberName> Optional propertyName As String = Nothing) As Boolean
         If EqualityComparer(Of T).Default.Equals(storage, value) Then
             Return False
         End If

@@ -12,7 +12,7 @@ Public Class WindowMain
 
     Public Sub New()
         InitializeComponent()
-        Me.Title = appTitle & " " & appVersison
+        Me.Title = appTitle & " " & appVersion
     End Sub
 
     Private Sub onLoaded(sender As Object, e As RoutedEventArgs)
@@ -43,7 +43,7 @@ Public Class WindowMain
         Select Case view
             Case "reestr"
                 Dim reestr As New cnt1Reestr(Me, mdl)
-                reestr.txtSearxhINN.Text = mdl.FilterString
+                reestr.txtSearchINN.Text = mdl.FilterString
                 AreaMain.Content = reestr
                 butReestr.IsChecked = True
                 butExport.IsChecked = False

@@ -18,7 +18,7 @@ Public Class WindowRegister
 
     Public Sub New(ByRef parentMe_ As WindowMain, ByVal mode_ As String)
         Try
-            Me.Title = Settings.appTitle & " " & Settings.appVersison
+            Me.Title = Settings.appTitle & " " & Settings.appVersion
             parentMe = parentMe_
             mode = mode_
             ' Добавьте все инициализирующие действия после вызова InitializeComponent().

@@ -82,7 +82,7 @@ Public Class cnt1Reestr
     End Sub
 
     Private Sub onSearchINN(sender As Object, e As RoutedEventArgs)
-        mdl.FilterString = txtSearxhINN.Text.ToString
+        mdl.FilterString = txtSearchINN.Text.ToString
     End Sub
     Private Sub OnKeyDown_INN(sender As Object, e As Input.KeyEventArgs)
         Try
@@ -90,13 +90,13 @@ Public Class cnt1Reestr
             ' length. Enter is marked handled, so it only searches and does not press the default
             ' button (add an owner).
             If e.Key = Key.Enter Then
-                mdl.FilterString = txtSearxhINN.Text.ToString
+                mdl.FilterString = txtSearchINN.Text.ToString
                 e.Handled = True
                 Exit Sub
             End If
             If e.Key = Key.Escape Then
-                txtSearxhINN.Text = ""
-                mdl.FilterString = txtSearxhINN.Text.ToString
+                txtSearchINN.Text = ""
+                mdl.FilterString = txtSearchINN.Text.ToString
                 Exit Sub
             End If
             Dim maxLength As Integer = 11
@@ -158,7 +158,7 @@ Public Class cnt1Reestr
         End If
     End Sub
 
-    Public Sub onVisiblityColumn(mode As Boolean)
+    Public Sub onVisibilityColumn(mode As Boolean)
         ' Column 0 holds the delete buttons, and the cast expects it to be a template column.
         Dim col As DataGridTemplateColumn = dtGridMain.Columns(0)
         If mode = False Then

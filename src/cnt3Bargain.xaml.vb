@@ -489,7 +489,7 @@ Public Class cnt3Bargain
             MsgBox(ex.Message, vbExclamation, "Ошибка")
         End Try
     End Sub
-    Private Sub onCkeckedBranch(sender As Object, e As RoutedEventArgs)
+    Private Sub onCheckedBranch(sender As Object, e As RoutedEventArgs)
         If IsNothing(mdl.TmpContract.CurrentBranch) Then
             ' Checking the box gives CurrentBranch an empty Branch. Unchecking sets it to Nothing
             ' in onUnchecked.

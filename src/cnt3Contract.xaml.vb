@@ -77,7 +77,7 @@ Public Class cnt3Contract
         RowWithUsed.Height = New GridLength(0)
     End Sub
 
-    Private Sub onCkeck(sender As Object, e As RoutedEventArgs)
+    Private Sub onCheck(sender As Object, e As RoutedEventArgs)
         Console.WriteLine("12")
     End Sub
 
@@ -132,7 +132,7 @@ Public Class cnt3Contract
                     End If
                 End If
             End If
-            viewExpaders()
+            viewExpanders()
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Error")
         End Try
@@ -279,7 +279,7 @@ Public Class cnt3Contract
                     ' then update the stored contract, and the courts and documents sections
                     ' become visible.
                     TypeWork = "edit"
-                    Me.viewExpaders
+                    Me.viewExpanders
                     mdl.TmpContract.IsDirty = False
                     mdl.UpdateCountDogs()
                 Else
@@ -301,7 +301,7 @@ Public Class cnt3Contract
     ''' DateCreate hides the whole log column. In new mode the courts block is Hidden, keeping its
     ''' space, while the documents row collapses to zero.
     ''' </summary>
-    Sub viewExpaders()
+    Sub viewExpanders()
         If IsNothing(mdl.TmpContract.DateCreate) Then
             Me.rowLogChanges.Width = New GridLength(0)
         Else
@@ -344,12 +344,12 @@ Public Class cnt3Contract
             dtGridDocuments.Visibility = IIf(Not (IsNothing(mdl.TmpContract.Documents) OrElse mdl.TmpContract.Documents.Count = 0), Visibility.Visible, Visibility.Collapsed)
             ' The count comes from the grid's items, which are the courts bound from
             ' TmpContract.Courts.
-            txtHeaderVilations.Text = "СУДЫ (всего " + dtGridCourts.Items.Count.ToString + ")"
+            txtHeaderViolations.Text = "СУДЫ (всего " + dtGridCourts.Items.Count.ToString + ")"
 
             If Not IsNothing(mdl.TmpContract.Violations) Then
                 If Not mdl.TmpContract.Violations.Count = 0 Then
                     ' ShowOrHidden flips the courts grid rather than forcing it open, so each call
-                    ' of viewExpaders with violations present switches it to the opposite state.
+                    ' of viewExpanders with violations present switches it to the opposite state.
                     ShowOrHidden("violation")
                 End If
             End If
@@ -377,7 +377,7 @@ Public Class cnt3Contract
             Me.cmbArendator.SelectedIndex = 0
             Me.cmbArendator.SelectedItem = mdl.Tenants.Item(0)
         End If
-        viewExpaders()
+        viewExpanders()
     End Sub
 
 
@@ -461,7 +461,7 @@ Public Class cnt3Contract
             mdl.TmpCourt = Nothing
             mdl.TmpCourt = Nothing
             mdl.TmpViolation = Nothing
-            Me.viewExpaders
+            Me.viewExpanders
             If Not parentMe.parentMe.butContract.IsChecked Then parentMe.parentMe.butContract.IsChecked = True
         Else
             parentMe.parentMe.changeViewApp("court", "")
@@ -526,7 +526,7 @@ Public Class cnt3Contract
                 mdl.TmpOwner.SelectedContract.DateDelete = Nothing
                 mdl.TmpContract.DateDelete = Nothing
             End If
-            viewExpaders()
+            viewExpanders()
         End If
 
     End Sub
@@ -602,7 +602,7 @@ Public Class cnt3Contract
     ''' "violation" and "butDocument" gives "document", which ShowOrHidden handles in its final
     ''' branch.
     ''' </summary>
-    Private Sub onShowCourtOrVilation(sender As Object, e As RoutedEventArgs)
+    Private Sub onShowCourtOrViolation(sender As Object, e As RoutedEventArgs)
         ShowOrHidden(sender.Name.ToString.Replace("but", "").ToLower)
     End Sub
     ''' <summary>
@@ -623,11 +623,11 @@ Public Class cnt3Contract
             End If
         ElseIf param = "violation" Then
             If rowGridCourts.Height.Value = 0 Then
-                ImgVilation.Source = New BitmapImage(New Uri("/img/arrow-top.png", UriKind.Relative))
+                ImgViolation.Source = New BitmapImage(New Uri("/img/arrow-top.png", UriKind.Relative))
                 rowGridCourts.Height = New GridLength(100, GridUnitType.Auto)
             Else
                 rowGridCourts.Height = New GridLength(0)
-                ImgVilation.Source = New BitmapImage(New Uri("/img/arrow-bottom.png", UriKind.Relative))
+                ImgViolation.Source = New BitmapImage(New Uri("/img/arrow-bottom.png", UriKind.Relative))
             End If
         Else
             If rowGridDocuments.Height.Value = 0 Then
@@ -739,7 +739,7 @@ Public Class cnt3Contract
     ''' <summary>
     ''' Checking the branch box with no branch set assigns an empty Branch.
     ''' </summary>
-    Private Sub onCkeckedBranch(sender As Object, e As RoutedEventArgs)
+    Private Sub onCheckedBranch(sender As Object, e As RoutedEventArgs)
         If IsNothing(mdl.TmpContract.CurrentBranch) Then
             mdl.TmpContract.CurrentBranch = New Branch("", "")
         End If
@@ -840,7 +840,7 @@ Public Class cnt3Contract
                         mdl.TmpContract.SelectedDocument.MakeEqual(newDoc)
 
                         If mdl.updateDate("document", "new") Then
-                            Me.viewExpaders
+                            Me.viewExpanders
 
                             MsgBox("Файл прикреплен", vbInformation, "Готово")
                         Else
@@ -880,7 +880,7 @@ Public Class cnt3Contract
                 End If
 
             End If
-            viewExpaders()
+            viewExpanders()
 
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Ошибка")
