@@ -80,7 +80,7 @@ Module CommonFunctions
             connect.Close()
             Return True
         Catch ex As Exception
-            MsgBox(ex.Message, 48, "Error")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
             Return False
         Finally
             If connect.State = ConnectionState.Open Then connect.Close()
@@ -111,7 +111,7 @@ Module CommonFunctions
                 command_Remove.ExecuteNonQuery()
             End If
         Catch ex As Exception
-            MsgBox(ex.Message, 48, "Error")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
         Finally
             If connect.State = ConnectionState.Open Then connect.Close()
         End Try
@@ -162,7 +162,7 @@ Module CommonFunctions
                 Next
             End If
         Catch ex As Exception
-            MsgBox(ex.Message, 48, "Error")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
         Finally
             connect.Close()
         End Try
@@ -199,7 +199,7 @@ Module CommonFunctions
             ad_Dicts.Fill(ds, listDictName(indexI))
             connect.Close()
         Catch ex As Exception
-            MsgBox(ex.Message, 48, "Error")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
         Finally
             If connect.State = ConnectionState.Open Then connect.Close()
         End Try
