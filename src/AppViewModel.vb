@@ -297,8 +297,7 @@ Partial Public Class AppViewModel
             Dim tnns = From rw In Settings.ds.Tables("АрендаторыВбд")
                        Select New Tenant(rw.Field(Of Integer)("КодАрендодателя"),
                                          rw.Field(Of String)("Название"))
-            Dim tmp_ten = tnns.ToList()
-            Tenants = New ObservableCollection(Of Tenant)(tmp_ten)
+            Tenants = New ObservableCollection(Of Tenant)(tnns)
 
             Return
 

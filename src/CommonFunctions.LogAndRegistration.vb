@@ -91,7 +91,7 @@ Partial Module CommonFunctions
         Try
             data = System.Reflection.Assembly.GetExecutingAssembly().GetName.Version.ToString()
         Catch ex As Exception
-            MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation)
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             data = ""
         End Try
 

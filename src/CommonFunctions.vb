@@ -250,7 +250,6 @@ Module CommonFunctions
     ''' Удаление дополнительных таблиц, _copy
     ''' </summary>    
     Public Sub DropAdditionalTables()
-        Dim str As String
         Dim rest() As String
         Dim curTable As DataTable
         Dim tableNames As List(Of String)

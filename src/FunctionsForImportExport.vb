@@ -111,8 +111,6 @@ Module FunctionsForImportExport
     ''' </summary>
     Public Function Импорт(Optional replaceData As Boolean = True) As Boolean
 
-        Dim error_ As Boolean = False
-        Dim nameCurFile As String = ""
         Dim successLoad As Boolean = False
         Dim successfully As Integer = 0
         Dim successUpload As Integer = 0

@@ -20,10 +20,7 @@ Module L_Reports
         ' current INN block.
         Dim RowWS As Integer = 9
         Dim RowWS_2 As Integer = 9
-        Dim jcol As Integer = 1
         Dim pathTemplate As String
-
-        Dim n1 As String = ""
 
         'проверка наличия шаблона
         If __getTemplateXLS("") = False Then
@@ -242,7 +239,6 @@ Module L_Reports
             ' ListWidthColumns holds exactly one width for each of the 21 columns passed here.
             L_РедактированиеФайла(myWS, 21, ListWidthColumns)
 
-            Dim nameFolder As String = Year(Now()) & "_" & Month(Now()) & "_" & Day(Now())
             ' The folder is named with today's zero-padded yyyy_MM_dd, not with dateNewFile_.
             Dim templatePath As String = Settings.pathДанныеДляПересылки & String.Format("\{0}_{1}_{2}", Year(Now()).ToString, Month(Now()).ToString.PadLeft(2, "0"c), Microsoft.VisualBasic.DateAndTime.Day(Now()).ToString.PadLeft(2, "0"c))
             Dim NewSheetPath As String = templatePath & "\Реестр_НЛ_" & nameSubject & ".xlsx"

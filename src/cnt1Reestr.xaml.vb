@@ -82,7 +82,7 @@ Public Class cnt1Reestr
     End Sub
 
     Private Sub onSearchINN(sender As Object, e As RoutedEventArgs)
-        mdl.FilterString = txtSearchINN.Text.ToString
+        mdl.FilterString = txtSearchINN.Text
     End Sub
     Private Sub OnKeyDown_INN(sender As Object, e As Input.KeyEventArgs)
         Try
@@ -90,13 +90,13 @@ Public Class cnt1Reestr
             ' length. Enter is marked handled, so it only searches and does not press the default
             ' button (add an owner).
             If e.Key = Key.Enter Then
-                mdl.FilterString = txtSearchINN.Text.ToString
+                mdl.FilterString = txtSearchINN.Text
                 e.Handled = True
                 Exit Sub
             End If
             If e.Key = Key.Escape Then
                 txtSearchINN.Text = ""
-                mdl.FilterString = txtSearchINN.Text.ToString
+                mdl.FilterString = txtSearchINN.Text
                 Exit Sub
             End If
             Dim maxLength As Integer = 11
@@ -115,7 +115,7 @@ Public Class cnt1Reestr
             ' Only single digit characters get through; anything else, including pasted
             ' multi-character text, is rejected.
             e.Handled = "0123456789".IndexOf(e.Text) < 0
-            If t.Text.Length > 0 AndAlso ((e.Text = "," Or e.Text = "-") And t.Text.ToString.Last.ToString = e.Text) Then
+            If t.Text.Length > 0 AndAlso ((e.Text = "," Or e.Text = "-") And t.Text.Last.ToString = e.Text) Then
                 e.Handled = True
                 Exit Sub
             End If

@@ -220,8 +220,8 @@ Public Class cnt3Bargain
             ' And binds tighter than Or, so usage fails only when both txtUsed and cmbType are
             ' empty. Or does not short-circuit: every operand is evaluated, and any exception
             ' yields False.
-            If dateBargain.Text.ToString = "" _
-               Or txtLotContract.Text.ToString = "" _
+            If dateBargain.Text = "" _
+               Or txtLotContract.Text = "" _
                Or cmbArendator.Text = "" _
                Or txtUsed.Text = "" And cmbType.Text = "" _
                Or mdl.TmpContract.WWW = "" _
@@ -417,9 +417,7 @@ Public Class cnt3Bargain
                         Mouse.OverrideCursor = Cursors.Wait
                         Dim fStream As FileStream = File.OpenRead(ofd.FileName)
                         Dim binaryReader As New BinaryReader(fStream)
-                        Dim fileInfo As New FileInfo(ofd.FileName)
-                        Dim fileSize As Long = fileInfo.Length
-                        Dim binaryData As Byte() = binaryReader.ReadBytes(CInt(fileSize))
+                        Dim binaryData As Byte() = binaryReader.ReadBytes(CInt(sizeSelectedFile))
                         binaryReader.Close()
                         Dim NewDoc As New DocumentPDF(NameFile, Date.Now, binaryData)
                         mdl.TmpContract.Documents.Add(NewDoc)

@@ -143,7 +143,6 @@ Public Class cnt3Contract
     ''' as a duplicate.
     ''' </summary>
     Function checkInfo() As Boolean
-        Dim resultCheck As Boolean = False
         Dim isUnique As Boolean = True 'допущение что договор уникальный за искл. редактирования
         If Not CheckKeys() Then 'проверка на заполн. ключей 
             MsgBox("Введите ключевые значения и сохраните!", vbInformation, "Невозможно сохранить")
@@ -434,7 +433,7 @@ Public Class cnt3Contract
                 Return False
             End If
 
-            If (txtNumberContract.Text.ToString = "") Or (cmbArendator.Text = "") Or (datepickDateContract.Text = "") Or (cmbType.Text = "") _
+            If (txtNumberContract.Text = "") Or (cmbArendator.Text = "") Or (datepickDateContract.Text = "") Or (cmbType.Text = "") _
                 Or (IsNothing(mdl.TmpContract.Terminations)) Or (IsNothing(mdl.TmpContract.Uses)) Then
                 Return False
             Else
@@ -823,9 +822,8 @@ Public Class cnt3Contract
                         Mouse.OverrideCursor = Cursors.Wait
 
                         Dim reader As BinaryReader = New BinaryReader(System.IO.File.OpenRead(openFiles.FileName))
-                        Dim len = New FileInfo(openFiles.FileName).Length
                         ' CInt cannot overflow here because the size was limited to 10 MB above.
-                        Dim b As Byte() = reader.ReadBytes(CInt(len))
+                        Dim b As Byte() = reader.ReadBytes(CInt(info.Length))
                         reader.Close()
                         Dim newDoc As DocumentPDF
                         newDoc = New DocumentPDF(str, DateTime.Now, b)
@@ -954,7 +952,7 @@ Public Class cnt3Contract
                 e.Handled = True
             End If
             If p.Text.Length > 0 Then
-                Dim strLast As String = p.Text.ToString.Last.ToString
+                Dim strLast As String = p.Text.Last.ToString
                 If (e.Text = "," Or e.Text = "-") And strLast = e.Text Then
                     e.Handled = True
                 End If

@@ -123,7 +123,7 @@ Public Class cnt4Court
             If txt.Text.Length = 0 And Not Char.IsLetter(e.Text) Then
                 e.Handled = True
             End If
-            If txt.Text.Length > 0 AndAlso ((e.Text = "," Or e.Text = "-") And txt.Text.ToString.Last.ToString = e.Text) Then
+            If txt.Text.Length > 0 AndAlso ((e.Text = "," Or e.Text = "-") And txt.Text.Last.ToString = e.Text) Then
                 e.Handled = True
             End If
         End If

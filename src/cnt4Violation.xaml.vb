@@ -43,7 +43,7 @@ Public Class cnt4Violation
     End Sub
 
     Public Function checkInfo() As Boolean
-        If IsNothing(txtDCourt.SelectedDate) And txtNCourt.Text.ToString = "" Then 'проверка на заполнение
+        If IsNothing(txtDCourt.SelectedDate) And txtNCourt.Text = "" Then 'проверка на заполнение
             MsgBox("Не веденны данные!", MsgBoxStyle.Information, "Невозможно сохранить")
             Return False
         ElseIf mdl.CheckUniqueness(mdl.TmpViolation, TypeWork) Then 'проверка на однакового суда
