@@ -205,7 +205,7 @@ Module FunctionsForImportExport
                         For Each nameTable As String In listTablesMain
                             ' Each main table of the import file is copied to a _copy table first,
                             ' because the Арендодатели merge below rewrites codes inside the
-                            ' import file. The loop at 245 puts the original rows back from these
+                            ' import file. The last loop below puts the original rows back from these
                             ' copies and drops them.
                             comm.CommandText = String.Format("SELECT * INTO {0}_copy IN '{1}' FROM {0} IN '{1}'", nameTable, pathImpFile)
                             comm.ExecuteNonQuery()
@@ -240,7 +240,7 @@ Module FunctionsForImportExport
                                         comm.Parameters.AddWithValue("@keyCur", rwKey.Item(1))
                                         ' If the import file already uses the local code for
                                         ' another lessor, that lessor is moved to a fresh code
-                                        ' first. Otherwise the rename at 208 would produce two
+                                        ' first. Otherwise the rename below would produce two
                                         ' rows with the same code.
                                         If comm.ExecuteScalar > 0 Then
                                             comm.Parameters.Clear()

@@ -3,7 +3,7 @@ Imports Xunit
 Imports _РеестрНедобросовестных
 
 ''' <summary>
-''' Jobs 7 and 8: what makes two contracts or tenders the same, and the uniqueness check run
+''' What makes two contracts or tenders the same, and the uniqueness check run
 ''' before one is saved.
 ''' </summary>
 Public Class ContractTests

@@ -3,7 +3,7 @@ Imports Xunit
 Imports _РеестрНедобросовестных
 
 ''' <summary>
-''' Jobs 9 and 10: court decisions and termination orders of a contract.
+''' Court decisions and termination orders of a contract.
 ''' </summary>
 Public Class CourtAndViolationTests
 

@@ -4,7 +4,7 @@ Imports Xunit
 Imports _РеестрНедобросовестных
 
 ''' <summary>
-''' Jobs 12 and 13: the names and date literals of the transport file, the import protocol and
+''' The names and date literals of the transport file, the import protocol and
 ''' the format of the Excel register.
 ''' </summary>
 Public Class ExportImportTests

@@ -3,7 +3,7 @@ Imports Xunit
 Imports _РеестрНедобросовестных
 
 ''' <summary>
-''' Jobs 4-6: the INN check, the uniqueness of an owner's INN and the contract count.
+''' The INN check, the uniqueness of an owner's INN and the contract count.
 ''' </summary>
 Public Class OwnerTests
 
