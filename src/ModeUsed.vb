@@ -53,9 +53,6 @@ Public Class ModeUsed
         If Not IsNothing(name_) Then
             Me.Name = name_
         End If
-        If Not IsNothing(name_) Then
-            Me.Name = name_
-        End If
 
         ' Assigned through the field, so creating an instance raises no change for IsSelected.
         _isSelected = isSelected_

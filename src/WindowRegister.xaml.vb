@@ -25,7 +25,7 @@ Public Class WindowRegister
             InitializeComponent()
             'Компоненты
             If ds.Tables.Contains("_СловарьСубъектовРФ") Then
-                If ds.Tables.Contains("_СловарьСубъектовРФ") Then CmbSubj.DataContext = ds.Tables("_СловарьСубъектовРФ").DefaultView
+                CmbSubj.DataContext = ds.Tables("_СловарьСубъектовРФ").DefaultView
                 CmbSubj.SelectedIndex = 0
             End If
 

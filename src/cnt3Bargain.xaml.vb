@@ -234,20 +234,18 @@ Public Class cnt3Bargain
     End Function
     Private Sub onTypeUsedChange(sender As Object, e As SelectionChangedEventArgs)
         If IsNothing(mdl.TmpContract.TypeUsed) = False Then
-            If IsNothing(mdl.TmpContract.TypeUsed) = False Then
-                ' Only "аренда" allows several usage modes. Any other type forces the single mode
-                ' with code "01", mirrors its name into txtUsed and hides the picker.
-                If mdl.TmpContract.TypeUsed.NameType = "аренда" Then
-                    butAddUsed.Visibility = Visibility.Visible
-                Else
-                    listboxUsed.SelectedIndex = 0
-                    For Each ModeUsed As ModeUsed In listboxUsed.Items
-                        ModeUsed.IsSelected = If(ModeUsed.Code = "01", True, False)
-                        If ModeUsed.Code = "01" Then txtUsed.Text = ModeUsed.Name
-                    Next
-                    RowWithUsed.Height = New GridLength(0)
-                    butAddUsed.Visibility = Visibility.Collapsed
-                End If
+            ' Only "аренда" allows several usage modes. Any other type forces the single mode
+            ' with code "01", mirrors its name into txtUsed and hides the picker.
+            If mdl.TmpContract.TypeUsed.NameType = "аренда" Then
+                butAddUsed.Visibility = Visibility.Visible
+            Else
+                listboxUsed.SelectedIndex = 0
+                For Each ModeUsed As ModeUsed In listboxUsed.Items
+                    ModeUsed.IsSelected = If(ModeUsed.Code = "01", True, False)
+                    If ModeUsed.Code = "01" Then txtUsed.Text = ModeUsed.Name
+                Next
+                RowWithUsed.Height = New GridLength(0)
+                butAddUsed.Visibility = Visibility.Collapsed
             End If
         End If
     End Sub

@@ -458,7 +458,6 @@ Public Class cnt3Contract
             TmpViolation = Nothing
 
             mdl.TmpCourt = Nothing
-            mdl.TmpCourt = Nothing
             mdl.TmpViolation = Nothing
             Me.viewExpanders
             If Not parentMe.parentMe.butContract.IsChecked Then parentMe.parentMe.butContract.IsChecked = True
